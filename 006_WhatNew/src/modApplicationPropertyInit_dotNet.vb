@@ -17,7 +17,7 @@ Module modApplicationPropertyInit_dotNet
     ''' Drops the last five characters of the base directory, e.g. "C:\Prod\bin\" becomes "C:\Prod",
     ''' so ini and cfg files are read from the parent folder.
     ''' </summary>
-    Dim prodpath As String = System.AppDomain.CurrentDomain.BaseDirectory.Substring(0, System.AppDomain.CurrentDomain.BaseDirectory.Length - 5)
+    Friend prodpath As String = System.AppDomain.CurrentDomain.BaseDirectory.Substring(0, System.AppDomain.CurrentDomain.BaseDirectory.Length - 5)
     Public objAP As Object
     Dim regKey As Microsoft.Win32.RegistryKey
 
@@ -63,8 +63,9 @@ Module modApplicationPropertyInit_dotNet
         Return (lv_r)
     End Function
 
-    Private Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
-        Dim s As New StringBuilder()
+    Friend Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
+        ' One chunk of 255: Mono copies a native string back only into a builder's last chunk.
+        Dim s As New StringBuilder(255)
         ' GetPrivateProfileString writes into this buffer; the size passed is the builder's
         ' capacity, at least 255.
         s.Append(Space(255)) ' allocate the buffer space
