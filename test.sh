@@ -13,7 +13,7 @@ trap 'kill $server 2>/dev/null; rm -rf "$data"' EXIT
 for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/14333) 2>/dev/null && break; sleep 0.2; done
 passed=0 failed=0
 for proj in */tests/*.??proj; do
-  out=$(xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$proj" --no-build 2>&1)
+  out=$(timeout 900 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$proj" --no-build 2>&1)
   echo "$out" | grep -E "^\s+Failed |Error Message|^\s+(Assert|Expected|Actual)|Passed!|Failed!"
   line=$(echo "$out" | grep -E "(Passed|Failed)! +- " | tail -1)
   if [[ -z $line ]]; then echo "$out" | tail -20; failed=$((failed + 1)); continue; fi
