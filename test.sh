@@ -1,19 +1,25 @@
 #!/usr/bin/env bash
-# Builds the whole suite, starts the SQL Server stand-in (with every part's schema) on its own
-# port and data folder, runs every part's tests under Xvfb, stops the stand-in, and closes with
-# "N passed, N failed".
+# Builds the whole suite, starts the SQL Server stand-in (with every part's schema) and the HQ
+# stand-in on their own ports and data, runs every part's tests under Xvfb with a window manager
+# (forms are activated by it), stops the stand-ins, and closes with "N passed, N failed".
 set -u
 cd "$(dirname "$0")"
-export MONO_IOMAP=all SQLSTANDIN=127.0.0.1,14333
+export MONO_IOMAP=all SQLSTANDIN=127.0.0.1,14333 HQSTANDIN=127.0.0.1:18090
 dotnet build Suite.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 data=$(mktemp -d)
 dotnet stubs/SqlServer/bin/SqlServer.dll "$data" --port 14333 */schema.sql > "$data/server.log" 2>&1 &
 server=$!
-trap 'kill $server 2>/dev/null; rm -rf "$data"' EXIT
-for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/14333) 2>/dev/null && break; sleep 0.2; done
+export HQSTANDIN_DATA=$data/hq.sqlite
+dotnet stubs/HqServer/bin/HqServer.dll "$HQSTANDIN_DATA" --port 18090 > "$data/hq.log" 2>&1 &
+hq=$!
+trap 'kill $server $hq 2>/dev/null; rm -rf "$data"' EXIT
+for port in 14333 18090; do
+  for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.2; done
+done
 passed=0 failed=0
 for proj in */tests/*.??proj; do
-  out=$(timeout 900 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$proj" --no-build 2>&1)
+  out=$(timeout 900 xvfb-run -a -s "-screen 0 1280x1024x24" bash -c \
+    'matchbox-window-manager -use_titlebar no & exec dotnet test "$0" --no-build' "$proj" 2>&1)
   echo "$out" | grep -E "^\s+Failed |Error Message|^\s+(Assert|Expected|Actual)|Passed!|Failed!"
   line=$(echo "$out" | grep -E "(Passed|Failed)! +- " | tail -1)
   if [[ -z $line ]]; then echo "$out" | tail -20; failed=$((failed + 1)); continue; fi

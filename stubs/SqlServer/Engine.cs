@@ -35,7 +35,10 @@ public class SqlError : Exception
 
 public partial class Session : IDisposable
 {
-    const string DateFormat = "yyyy-MM-dd HH:mm:ss.fff";
+    // Stored dates: "yyyy-MM-dd HH:mm:ss", with ".fff" only when there are milliseconds; both
+    // compare as text in time order.
+    static string Canon(DateTime d) => d.ToString(d.Millisecond == 0 ? "yyyy-MM-dd HH:mm:ss" : "yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture);
+    static readonly string[] CanonForms = { "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff" };
     const RegexOptions I = RegexOptions.IgnoreCase;
     static long rowVersion = DateTime.UtcNow.Ticks / 10000;
     SqliteConnection db;
@@ -58,7 +61,7 @@ public partial class Session : IDisposable
         db.Open();
         db.DefaultTimeout = 60;
         Run("PRAGMA journal_mode=WAL");
-        db.CreateFunction("getdate", () => DateTime.Now.ToString(DateFormat, CultureInfo.InvariantCulture));
+        db.CreateFunction("getdate", () => Canon(DateTime.Now));
         db.CreateFunction("min_active_rowversion", () => Interlocked.Read(ref rowVersion));
         db.CreateFunction("t_left", (string s, int n) => s == null ? null : s.Substring(0, Math.Min(Math.Max(n, 0), s.Length)));
         db.CreateFunction("t_right", (string s, int n) => s == null ? null : s.Substring(s.Length - Math.Min(Math.Max(n, 0), s.Length)));
@@ -189,7 +192,7 @@ public partial class Session : IDisposable
     static IEnumerable<string> Split(string masked)
     {
         foreach (var batch in Regex.Split(masked, @"^\s*GO\s*$", RegexOptions.Multiline | I))
-            foreach (var s in batch.Split(';'))
+            foreach (var s in Regex.IsMatch(batch, @"^\s*create\s+proc", I) ? new[] { batch } : batch.Split(';'))
                 if (s.Trim().Length > 0) yield return s.Trim();
     }
 
@@ -203,7 +206,7 @@ public partial class Session : IDisposable
         null => "NULL",
         string s => "'" + s.Replace("'", "''") + "'",
         bool b => b ? "1" : "0",
-        DateTime d => "'" + d.ToString(DateFormat, CultureInfo.InvariantCulture) + "'",
+        DateTime d => "'" + Canon(d) + "'",
         IFormattable f => f.ToString(null, CultureInfo.InvariantCulture),
         _ => "'" + v + "'"
     };
@@ -219,7 +222,7 @@ public partial class Session : IDisposable
     {
         if (s.Length < 8 || s.Length > 23 || !char.IsDigit(s[0])) return s;
         return DateTime.TryParseExact(s, DateForms, CultureInfo.InvariantCulture, DateTimeStyles.None, out var d)
-            ? d.ToString(DateFormat, CultureInfo.InvariantCulture) : s;
+            ? Canon(d) : s;
     }
 
     const string Ident = "(?:\"[^\"]+\"|[A-Za-z_#][\\w$#]*)";
@@ -231,6 +234,8 @@ public partial class Session : IDisposable
         {
             string a = m.Groups[1].Value.Trim('"'), b = m.Groups[2].Value.Trim('"'), c = m.Groups[3].Value;
             if (a.Equals("dbo", StringComparison.OrdinalIgnoreCase)) return b + "." + c;
+            var view = (b == "" || b.Equals("dbo", StringComparison.OrdinalIgnoreCase) ? "" : b + ".") + c.Trim('"');
+            if (CatalogName.IsMatch(view)) return CatalogView(a, view);
             if (b != "" && !b.Equals("dbo", StringComparison.OrdinalIgnoreCase)) return m.Value;
             return SchemaOf(a) + c;
         });
@@ -242,9 +247,8 @@ public partial class Session : IDisposable
         s = Regex.Replace(s, @"\bright\s*\(", "t_right(", I);
         s = Regex.Replace(s, @"\bsubstring\s*\(", "substr(", I);
         s = Regex.Replace(s, @"@@identity|\bscope_identity\s*\(\s*\)", "last_insert_rowid()", I);
-        s = Regex.Replace(s, @"(?<![\w.])(?:\w+\.)?sys\.objects\b", "(select name, rowid as object_id, case type when 'table' then 'U' else 'V' end as type from sqlite_master where type in ('table','view'))", I);
         s = ReplaceCall(s, "convert", args => $"cast({args[1]} as {args[0]})");
-        return s;
+        return RewriteCatalog(s);
     }
 
     string SchemaOf(string database)
@@ -327,14 +331,12 @@ public partial class Session : IDisposable
         }
         if ((m = Regex.Match(stmt, @"^truncate\s+table\s+", I)).Success) stmt = "delete from " + stmt[m.Length..];
         if (Regex.IsMatch(stmt, @"^create\s+table\s", I)) stmt = CreateTable(stmt);
+        if (Regex.IsMatch(stmt, @"^create\s+proc", I)) { CreateProcedure(stmt); return; }
+        if (Regex.IsMatch(stmt, @"^dbcc\s+checkident", I)) { Reseed(stmt); return; }
+        if ((m = Regex.Match(stmt, @"^select\s+(.*?)\s+into\s+(\S+)\s+(from\s.*)$", I | RegexOptions.Singleline)).Success)
+            stmt = $"create table {m.Groups[2].Value} as select {m.Groups[1].Value} {m.Groups[3].Value}";
         if (Regex.IsMatch(stmt, @"^exec(ute)?\s", I)) { Exec(stmt, results); return; }
         results.Add(Query(Unmask(Rewrite(stmt))));
-    }
-
-    void Exec(string stmt, List<Result> results)
-    {
-        var name = Regex.Match(stmt, @"^exec(?:ute)?\s+(\S+)", I).Groups[1].Value;
-        throw new SqlError(2812, $"Could not find stored procedure '{name}'.");
     }
 
     object Scalar(string masked)
@@ -364,7 +366,7 @@ public partial class Session : IDisposable
                     c.Parameters.AddWithValue(name, v switch
                     {
                         null => DBNull.Value,
-                        DateTime d => d.ToString(DateFormat, CultureInfo.InvariantCulture),
+                        DateTime d => Canon(d),
                         decimal d => (double)d,
                         bool b => b ? 1 : 0,
                         _ => v
@@ -429,7 +431,7 @@ public partial class Session : IDisposable
             col.Scale = (byte)(money ? 4 : int.TryParse(m.Groups[3].Value, out var sc) ? sc : 0);
         }
         if (col.Type == ColType.String && t is "text" or "" && rows.Count > 0 &&
-            rows.All(r => r[i] == null || r[i] is string s && s.Length == 23 && DateTime.TryParseExact(s, DateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out _)) &&
+            rows.All(r => r[i] == null || r[i] is string s && DateTime.TryParseExact(s, CanonForms, CultureInfo.InvariantCulture, DateTimeStyles.None, out _)) &&
             rows.Any(r => r[i] != null))
             col.Type = ColType.DateTime;
         if (col.Type == ColType.Int && rows.Any(r => r[i] is long l && (l > int.MaxValue || l < int.MinValue))) col.Type = ColType.BigInt;
@@ -468,7 +470,7 @@ public partial class Session : IDisposable
                 if (v is string sdt)
                 {
                     if (sdt.Length == 0) return new DateTime(1900, 1, 1);
-                    return DateTime.ParseExact(NormalizeDate(sdt), DateFormat, ci);
+                    return DateTime.ParseExact(NormalizeDate(sdt), CanonForms, ci, DateTimeStyles.None);
                 }
                 return new DateTime(1900, 1, 1).AddDays(System.Convert.ToDouble(v, ci));
             default: return v is IFormattable f ? f.ToString(null, ci) : v.ToString();

@@ -1,0 +1,140 @@
+// Stand-in for Microsoft SQL Server: the catalog views and functions the suite queries
+// (sys.objects/tables/columns/types, sysobjects, syscolumns, INFORMATION_SCHEMA.TABLES,
+// OBJECT_ID, OBJECTPROPERTY, IDENT_CURRENT), DBCC CHECKIDENT, SELECT ... INTO, and procedures that
+// schema scripts define with CREATE PROCEDURE (kept in each catalog's __procs table).
+using System.Text.RegularExpressions;
+using Microsoft.Data.Sqlite;
+
+namespace SqlServerStandIn;
+
+public partial class Session
+{
+    const string BaseType = "case when instr(c.type, '_') > 0 then lower(substr(c.type, 1, instr(c.type, '_') - 1)) " +
+                            "when lower(c.type) = 'integer' then 'int' else lower(c.type) end";
+
+    // The subquery standing for a catalog view of a database ("" for the current one).
+    string CatalogView(string database, string view)
+    {
+        var p = database == "" ? "" : SchemaOf(database);
+        var schema = p == "" ? "main" : p.Trim('"', '.');
+        var columns = $"from {p}sqlite_master m join pragma_table_info(m.name, '{schema}') c where m.type = 'table'";
+        return view.ToLowerInvariant() switch
+        {
+            "sys.objects" => $"(select name, rowid as object_id, case type when 'table' then 'U' else 'V' end as type from {p}sqlite_master where type in ('table','view'))",
+            "sys.tables" => $"(select name, rowid as object_id from {p}sqlite_master where type = 'table')",
+            "sys.columns" => $"(select c.name as name, m.rowid as object_id, {BaseType} as user_type_id, " +
+                             $"case when instr(c.type, '_') > 0 then cast(substr(c.type, instr(c.type, '_') + 1) as int) else 0 end as max_length {columns})",
+            "sys.types" => $"(select distinct {BaseType} as name, {BaseType} as user_type_id {columns})",
+            "sysobjects" => $"(select name, rowid as id, case type when 'table' then 'U' else 'V' end as xtype from {p}sqlite_master where type in ('table','view'))",
+            "syscolumns" => $"(select c.name as name, m.rowid as id, case when c.pk = 1 and m.sql like '%AUTOINCREMENT%' then 128 else 0 end as status {columns})",
+            "information_schema.tables" => $"(select name as TABLE_NAME, case type when 'table' then 'BASE TABLE' else 'VIEW' end as TABLE_TYPE from {p}sqlite_master where type in ('table','view'))",
+            _ => null
+        };
+    }
+
+    static readonly Regex CatalogName = new(@"^(sys\.(objects|tables|columns|types)|sysobjects|syscolumns|information_schema\.tables)$", RegexOptions.IgnoreCase);
+
+    // Rewrites the catalog names and functions of a statement (masked text, after name rewriting).
+    string RewriteCatalog(string s)
+    {
+        s = Regex.Replace(s, @"(?<![\w."")])(sys\s*\.\s*(objects|tables|columns|types)|information_schema\s*\.\s*tables|sysobjects|syscolumns)\b(?!\s*\.)",
+            m => CatalogView("", Regex.Replace(m.Value, @"\s", "")), I);
+        s = ReplaceCall(s, "object_id", a => ObjectId(a[0]));
+        s = ReplaceCall(s, "objectproperty", a => $"(select count(*) from sqlite_master where rowid = {a[0]} and sql like '%AUTOINCREMENT%')");
+        s = ReplaceCall(s, "ident_current", a => $"ifnull((select seq from sqlite_sequence where name = {a[0]} collate nocase), 1)");
+        return s;
+    }
+
+    // A name given as a literal ('db.dbo.t', '[t]') or an expression: (database, table).
+    (string, string) NameOf(string arg)
+    {
+        var m = Regex.Match(arg, "^\u0001(\\d+)\u0002$");
+        if (!m.Success) return ("", arg.Trim('"'));
+        var parts = literals[int.Parse(m.Groups[1].Value)].Replace("[", "").Replace("]", "").Split('.');
+        return (parts.Length == 3 ? parts[0] : "", parts[^1]);
+    }
+
+    string ObjectId(string arg)
+    {
+        var (database, name) = NameOf(arg);
+        var table = Regex.IsMatch(arg, "^\u0001") ? $"'{name}'" : name;
+        return $"(select rowid from {(database == "" ? "" : SchemaOf(database))}sqlite_master where name = {table} collate nocase)";
+    }
+
+    // DBCC CHECKIDENT (t, RESEED, n): the next identity of t follows n.
+    void Reseed(string masked)
+    {
+        var m = Regex.Match(masked, @"checkident\s*\(\s*([^,]+?)\s*,\s*reseed\s*,\s*(-?\d+)\s*\)", I);
+        var (database, name) = NameOf(m.Groups[1].Value);
+        var p = database == "" ? "" : SchemaOf(database);
+        using var c = db.CreateCommand();
+        c.CommandText = $"update {p}sqlite_sequence set seq = @n where name = @t collate nocase; " +
+                        $"insert into {p}sqlite_sequence (name, seq) select @t, @n where changes() = 0";
+        c.Parameters.AddWithValue("@t", name);
+        c.Parameters.AddWithValue("@n", long.Parse(m.Groups[2].Value));
+        c.ExecuteNonQuery();
+    }
+
+    void CreateProcedure(string masked)
+    {
+        var m = Regex.Match(masked, @"^create\s+proc(?:edure)?\s+(\S+)\s*(.*?)\s+as\s+(.*)$", I | RegexOptions.Singleline);
+        var names = Regex.Matches(m.Groups[2].Value, @"@\w+").Select(p => p.Value);
+        Run("create table if not exists __procs (name text primary key collate nocase, params text, body text)");
+        using var c = db.CreateCommand();
+        c.CommandText = "insert or replace into __procs values (@n, @p, @b)";
+        c.Parameters.AddWithValue("@n", m.Groups[1].Value.Trim('"'));
+        c.Parameters.AddWithValue("@p", string.Join(",", names));
+        c.Parameters.AddWithValue("@b", Unmask(m.Groups[3].Value));
+        c.ExecuteNonQuery();
+    }
+
+    // EXEC of a procedure: a built-in one, or one that a schema script created.
+    void Exec(string stmt, List<Result> results)
+    {
+        var m = Regex.Match(stmt, @"^exec(?:ute)?\s+(\S+)\s*(.*)$", I | RegexOptions.Singleline);
+        var name = m.Groups[1].Value.Trim('"');
+        var args = m.Groups[2].Value.Trim().Length == 0 ? new List<string>() : SplitArgs(m.Groups[2].Value);
+        object[] values = args.Select(a =>
+        {
+            var lit = Regex.Match(a, "^\u0001(\\d+)\u0002$");
+            if (lit.Success) return literals[int.Parse(lit.Groups[1].Value)];
+            if (Regex.IsMatch(a, "^@\\w+$") && parameters != null && parameters.TryGetValue(a, out var v)) return v;
+            return long.TryParse(a, out var n) ? n : (object)a;
+        }).ToArray();
+        if (BuiltIn(name, values, results)) return;
+        string paramList = null, body = null;
+        try
+        {
+            using var c = db.CreateCommand();
+            c.CommandText = "select params, body from __procs where name = @n";
+            c.Parameters.AddWithValue("@n", name);
+            using var r = c.ExecuteReader();
+            if (r.Read()) { paramList = r.GetString(0); body = r.GetString(1); }
+        }
+        catch (SqliteException) { }
+        if (body == null) throw new SqlError(2812, $"Could not find stored procedure '{name}'.");
+        var ps = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        var names = paramList.Split(',', StringSplitOptions.RemoveEmptyEntries);
+        for (int i = 0; i < names.Length; i++) ps[names[i]] = i < values.Length ? values[i] : null;
+        var (savedLiterals, savedParameters) = (literals, parameters);
+        parameters = ps;
+        foreach (var s in Split(Mask(body))) ExecStatement(s, results);
+        (literals, parameters) = (savedLiterals, savedParameters);
+    }
+
+    static List<string> SplitArgs(string s)
+    {
+        var args = new List<string>();
+        int depth = 0, last = 0;
+        for (int j = 0; j < s.Length; j++)
+        {
+            if (s[j] == '(') depth++;
+            else if (s[j] == ')') depth--;
+            else if (s[j] == ',' && depth == 0) { args.Add(s[last..j].Trim()); last = j + 1; }
+        }
+        args.Add(s[last..].Trim());
+        return args;
+    }
+
+    static bool BuiltIn(string name, object[] args, List<Result> results) => false;
+}
