@@ -1,7 +1,7 @@
 // Stand-in for the suite's HQ / CSDS web services and the peer-group DNS: an HTTP server on
 // 127.0.0.1 that answers the URLs the programs build from HQ-side data kept in a SQLite file
 // (tables created at start; rows written by whoever plays HQ), filtered by the request's keys.
-// Usage: HqServer HQ_DATA.db [--port N]
+// Usage: HqServer HQ_DATA.sqlite [--port N] [--vat-folder DIR]
 using System.Net;
 using System.Security;
 using System.Text;
@@ -25,7 +25,12 @@ create table if not exists peers (phone text, license_no text, ip text, port tex
     public static void Main(string[] args)
     {
         dataFile = Path.GetFullPath(args[0]);
-        int port = args.Length > 2 && args[1] == "--port" ? int.Parse(args[2]) : 8090;
+        int port = 8090;
+        for (int i = 1; i + 1 < args.Length; i += 2)
+        {
+            if (args[i] == "--port") port = int.Parse(args[i + 1]);
+            else if (args[i] == "--vat-folder") vatFolder = Path.GetFullPath(args[i + 1]);
+        }
         using (var db = Open()) Query(db, Schema + VatSchema);
         var listener = new HttpListener();
         listener.Prefixes.Add($"http://127.0.0.1:{port}/");

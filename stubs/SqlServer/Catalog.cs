@@ -20,12 +20,12 @@ public partial class Session
         var columns = $"from {p}sqlite_master m join pragma_table_info(m.name, '{schema}') c where m.type = 'table'";
         return view.ToLowerInvariant() switch
         {
-            "sys.objects" => $"(select name, rowid as object_id, case type when 'table' then 'U' else 'V' end as type from {p}sqlite_master where type in ('table','view'))",
+            "sys.objects" => $"(select name collate nocase as name, rowid as object_id, case type when 'table' then 'U' else 'V' end collate nocase as type from {p}sqlite_master where type in ('table','view'))",
             "sys.tables" => $"(select name, rowid as object_id from {p}sqlite_master where type = 'table')",
             "sys.columns" => $"(select c.name as name, m.rowid as object_id, {BaseType} as user_type_id, " +
                              $"case when instr(c.type, '_') > 0 then cast(substr(c.type, instr(c.type, '_') + 1) as int) else 0 end as max_length {columns})",
             "sys.types" => $"(select distinct {BaseType} as name, {BaseType} as user_type_id {columns})",
-            "sysobjects" => $"(select name, rowid as id, case type when 'table' then 'U' else 'V' end as xtype from {p}sqlite_master where type in ('table','view'))",
+            "sysobjects" => $"(select name collate nocase as name, rowid as id, case type when 'table' then 'U' else 'V' end collate nocase as xtype from {p}sqlite_master where type in ('table','view'))",
             "syscolumns" => $"(select c.name as name, m.rowid as id, case when c.pk = 1 and m.sql like '%AUTOINCREMENT%' then 128 else 0 end as status {columns})",
             "information_schema.tables" => $"(select name as TABLE_NAME, case type when 'table' then 'BASE TABLE' else 'VIEW' end as TABLE_TYPE from {p}sqlite_master where type in ('table','view'))",
             _ => null
@@ -136,5 +136,51 @@ public partial class Session
         return args;
     }
 
-    static bool BuiltIn(string name, object[] args, List<Result> results) => false;
+    // crosstab_view 'query', 'aggregate', 'pivot column', 'table', 'view name': the view of the
+    // query's columns plus one column per distinct value of the pivot column, each the aggregate
+    // over that value's rows.
+    bool BuiltIn(string name, object[] args, List<Result> results)
+    {
+        if (!name.Equals("crosstab_view", StringComparison.OrdinalIgnoreCase)) return false;
+        string query = (string)args[0], aggregate = (string)args[1], pivot = (string)args[2], table = (string)args[3], view = (string)args[4];
+        var values = new List<string>();
+        using (var c = Command(Unmask(Rewrite(Mask($"select distinct {pivot} from {table} where {pivot} is not null")))))
+        using (var r = c.ExecuteReader())
+            while (r.Read()) values.Add(System.Convert.ToString(r.GetValue(0)));
+        var open = aggregate.IndexOf('(');
+        var columns = string.Concat(values.Select(v =>
+            $", {aggregate[..open]}(case when {pivot} = '{v.Replace("'", "''")}' then {aggregate[(open + 1)..aggregate.LastIndexOf(')')]} end) as [{v}]"));
+        var from = Regex.Match(query, @"\sfrom\s", I).Index;
+        var sql = $"IF EXISTS (SELECT * FROM sysobjects WHERE name = '{view}') DROP VIEW {view}; CREATE VIEW {view} AS {query[..from]}{columns}{query[from..]}";
+        foreach (var s in Split(Mask(sql))) ExecStatement(s, results);
+        return true;
+    }
+
+    // BULK INSERT t FROM 'file' WITH (FIRSTROW = n, FIELDTERMINATOR = 'x', ROWTERMINATOR = '\n')
+    void BulkInsert(string masked, List<Result> results)
+    {
+        var m = Regex.Match(masked, @"^bulk\s+insert\s+(\S+)\s+from\s+(\S+)\s*(?:with\s*\((.*)\))?", I | RegexOptions.Singleline);
+        var table = Rewrite(m.Groups[1].Value);
+        var option = (string key, string fallback) =>
+        {
+            var o = Regex.Match(m.Groups[3].Value, key + @"\s*=\s*(\S+?)\s*(,|$)", I);
+            if (!o.Success) return fallback;
+            var lit = Regex.Match(o.Groups[1].Value, "^\u0001(\\d+)\u0002$");
+            return lit.Success ? literals[int.Parse(lit.Groups[1].Value)] : o.Groups[1].Value;
+        };
+        var file = literals[int.Parse(Regex.Match(m.Groups[2].Value, "\u0001(\\d+)\u0002").Groups[1].Value)].Replace('\\', '/');
+        var field = option("fieldterminator", "\t");
+        var rowEnd = option("rowterminator", "\\n").Replace("\\n", "\n").Replace("\\r", "\r");
+        var lines = File.ReadAllText(file).Split(rowEnd).Skip(int.Parse(option("firstrow", "1")) - 1).Where(l => l.TrimEnd('\r').Length > 0).ToList();
+        int count = 0;
+        foreach (var line in lines)
+        {
+            var cells = line.TrimEnd('\r').Split(field);
+            using var c = db.CreateCommand();
+            c.CommandText = $"insert into {table} values ({string.Join(",", cells.Select((_, i) => "@v" + i))})";
+            for (int i = 0; i < cells.Length; i++) c.Parameters.AddWithValue("@v" + i, cells[i]);
+            count += c.ExecuteNonQuery();
+        }
+        results.Add(new Result { Count = count });
+    }
 }

@@ -333,6 +333,7 @@ public partial class Session : IDisposable
         if (Regex.IsMatch(stmt, @"^create\s+table\s", I)) stmt = CreateTable(stmt);
         if (Regex.IsMatch(stmt, @"^create\s+proc", I)) { CreateProcedure(stmt); return; }
         if (Regex.IsMatch(stmt, @"^dbcc\s+checkident", I)) { Reseed(stmt); return; }
+        if (Regex.IsMatch(stmt, @"^bulk\s+insert\s", I)) { BulkInsert(stmt, results); return; }
         if ((m = Regex.Match(stmt, @"^select\s+(.*?)\s+into\s+(\S+)\s+(from\s.*)$", I | RegexOptions.Singleline)).Success)
             stmt = $"create table {m.Groups[2].Value} as select {m.Groups[1].Value} {m.Groups[3].Value}";
         if (Regex.IsMatch(stmt, @"^exec(ute)?\s", I)) { Exec(stmt, results); return; }
