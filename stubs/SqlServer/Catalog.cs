@@ -46,18 +46,25 @@ public partial class Session
     }
 
     // A name given as a literal ('db.dbo.t', '[t]') or an expression: (database, table).
+    // The text of a masked string literal, or null when the argument is not one.
+    string LiteralText(string masked)
+    {
+        var m = Regex.Match(masked.Trim(), "^\u0001(\\d+)\u0002$");
+        return m.Success ? literals[int.Parse(m.Groups[1].Value)] : null;
+    }
+
     (string, string) NameOf(string arg)
     {
-        var m = Regex.Match(arg, "^\u0001(\\d+)\u0002$");
-        if (!m.Success) return ("", arg.Trim('"'));
-        var parts = literals[int.Parse(m.Groups[1].Value)].Replace("[", "").Replace("]", "").Split('.');
+        var text = LiteralText(arg);
+        if (text == null) return ("", arg.Trim('"'));
+        var parts = text.Replace("[", "").Replace("]", "").Split('.');
         return (parts.Length == 3 ? parts[0] : "", parts[^1]);
     }
 
     string ObjectId(string arg)
     {
         var (database, name) = NameOf(arg);
-        var table = Regex.IsMatch(arg, "^\u0001") ? $"'{name}'" : name;
+        var table = LiteralText(arg) != null ? $"'{name}'" : name;
         return $"(select rowid from {(database == "" ? "" : SchemaOf(database))}sqlite_master where name = {table} collate nocase)";
     }
 
@@ -96,8 +103,8 @@ public partial class Session
         var args = m.Groups[2].Value.Trim().Length == 0 ? new List<string>() : SplitArgs(m.Groups[2].Value);
         object[] values = args.Select(a =>
         {
-            var lit = Regex.Match(a, "^\u0001(\\d+)\u0002$");
-            if (lit.Success) return literals[int.Parse(lit.Groups[1].Value)];
+            var text = LiteralText(a);
+            if (text != null) return text;
             if (Regex.IsMatch(a, "^@\\w+$") && parameters != null && parameters.TryGetValue(a, out var v)) return v;
             return long.TryParse(a, out var n) ? n : (object)a;
         }).ToArray();
@@ -165,10 +172,9 @@ public partial class Session
         {
             var o = Regex.Match(m.Groups[3].Value, key + @"\s*=\s*(\S+?)\s*(,|$)", I);
             if (!o.Success) return fallback;
-            var lit = Regex.Match(o.Groups[1].Value, "^\u0001(\\d+)\u0002$");
-            return lit.Success ? literals[int.Parse(lit.Groups[1].Value)] : o.Groups[1].Value;
+            return LiteralText(o.Groups[1].Value) ?? o.Groups[1].Value;
         };
-        var file = literals[int.Parse(Regex.Match(m.Groups[2].Value, "\u0001(\\d+)\u0002").Groups[1].Value)].Replace('\\', '/');
+        var file = LiteralText(m.Groups[2].Value).Replace('\\', '/');
         var field = option("fieldterminator", "\t");
         var rowEnd = option("rowterminator", "\\n").Replace("\\n", "\n").Replace("\\r", "\r");
         var lines = File.ReadAllText(file).Split(rowEnd).Skip(int.Parse(option("firstrow", "1")) - 1).Where(l => l.TrimEnd('\r').Length > 0).ToList();

@@ -297,16 +297,7 @@ public partial class Session : IDisposable
         while ((m = new Regex($@"\b{name}\s*\(", I).Match(s, start)).Success)
         {
             int open = m.Index + m.Length, end = ScopeEnd(s, open);
-            var args = new List<string>();
-            int depth = 0, last = open;
-            for (int j = open; j < end; j++)
-            {
-                if (s[j] == '(') depth++;
-                else if (s[j] == ')') depth--;
-                else if (s[j] == ',' && depth == 0) { args.Add(s[last..j].Trim()); last = j + 1; }
-            }
-            args.Add(s[last..end].Trim());
-            var repl = build(args);
+            var repl = build(SplitArgs(s[open..end]));
             s = s[..m.Index] + repl + s[(end + 1)..];
             start = m.Index + 1;
         }
