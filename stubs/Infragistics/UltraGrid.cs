@@ -117,12 +117,12 @@ namespace Infragistics.Win.UltraWinGrid
 		public CellAppearance Appearance => new CellAppearance(cell);
 	}
 
-	// A cell's appearance: its back colour is the cell's own.
+	// A cell's appearance: its back colour is the cell's own, repainted when it is set.
 	public class CellAppearance
 	{
 		readonly DataGridViewCell cell;
 		internal CellAppearance(DataGridViewCell cell) { this.cell = cell; }
-		public Color BackColor { get { return cell.Style.BackColor; } set { cell.Style.BackColor = value; } }
+		public Color BackColor { get { return cell.Style.BackColor; } set { cell.Style.BackColor = value; cell.DataGridView?.InvalidateCell(cell); } }
 	}
 
 	public class UltraGridLayout
