@@ -1,11 +1,12 @@
 Imports System.Runtime.InteropServices
 ''' <summary>
 ''' The suite's application properties, made by InitApplicationPrep with CreateObject under the
-''' ProgId "AppProp" + product flag + company name (the one WhatNew.exe carries) + ".clsInit".
+''' ProgId "AppProp" + product flag + company name (the one WhatNew.exe carries) + ".clsInit";
+''' a product outside the four has no flag and gets this class itself.
 ''' Class_Initialize reads whether the product is sold through a dealer from the product folder's
 ''' localdata.ini (LOCAL, DealerShipProgram=1); OverRideDealerContactInfo keeps the dealer's details.
 ''' </summary>
-Public Class clsInit
+<ProgId("AppPropWhatNew.clsInit")> Public Class clsInit
     Public IsDealerShipProgram As Boolean
     Public DealerId, DealerName, ContactNumber, ContactMailId, Website, HelpDocumentLink, ShortName As String
 

@@ -103,19 +103,30 @@ Public Class WhatsNewTests
     <Fact>
     Public Sub The_product_name_picks_the_class_and_a_dealership_program_reads_auth_cfg()
         File.WriteAllText(Path.Combine(ProductFolder, "auth.cfg"), "[DEALER]" & vbLf & "DealerId=D7" & vbLf & "DealerName=City Dealers" & vbLf & "ContactNumber=5550101" & vbLf)
-        Registry.CurrentUser.CreateSubKey("Software\WhatNew").SetValue("RPOS7PATH", ProductFolder)
+        Dim key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\WhatNew")
+        Dim before As Object = key.GetValue("RPOS7PATH")
+        Try
+            key.SetValue("RPOS7PATH", ProductFolder)
 
-        SharedConnectionTests.WriteLocalData("medishopdb")
-        InitApplicationPrep("DE6")
-        Assert.IsType(Of clsInitDist)(objAP)
-        Assert.Null(objAP.DealerName)
+            SharedConnectionTests.WriteLocalData("medishopdb")
+            InitApplicationPrep("DE6")
+            Assert.IsType(Of clsInitDist)(objAP)
+            Assert.Null(objAP.DealerName)
 
-        File.AppendAllText(Path.Combine(ProductFolder, "localdata.ini"), "DealerShipProgram=1" & vbLf)
-        InitApplicationPrep("RPOS7")
-        Assert.IsType(Of clsInitRetail)(objAP)
-        Assert.Equal("D7", objAP.DealerId)
-        Assert.Equal("City Dealers", objAP.DealerName)
-        Assert.Equal("5550101", objAP.ContactNumber)
-        Assert.Equal("", objAP.Website)
+            File.AppendAllText(Path.Combine(ProductFolder, "localdata.ini"), "DealerShipProgram=1" & vbLf)
+            InitApplicationPrep("RPOS7")
+            Assert.IsType(Of clsInitRetail)(objAP)
+            Assert.Equal("D7", objAP.DealerId)
+            Assert.Equal("City Dealers", objAP.DealerName)
+            Assert.Equal("5550101", objAP.ContactNumber)
+            Assert.Equal("", objAP.Website)
+
+            ' Another product's name: the suite's own class, and auth.cfg from the product folder.
+            InitApplicationPrep("XYZ")
+            Assert.IsType(Of clsInit)(objAP)
+            Assert.Equal("D7", objAP.DealerId)
+        Finally
+            If before Is Nothing Then key.DeleteValue("RPOS7PATH", False) Else key.SetValue("RPOS7PATH", before)
+        End Try
     End Sub
 End Class
