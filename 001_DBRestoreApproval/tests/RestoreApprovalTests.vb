@@ -156,6 +156,11 @@ Public Class RestoreApprovalTests
         Return "mousemove --window " & value("WINDOW") & " " & (value("WIDTH") - 40) & " " & (value("HEIGHT") - 20) & " click 1"
     End Function
 
+    ''' <summary>Return on the program's message box (titled "App"), brought to the front first.</summary>
+    Private Shared Function OKOnTheMessage() As String
+        Return "search --name ^App$ windowactivate --sync key Return"
+    End Function
+
     Private Shared Function ProgramLog(ByVal name As String) As String
         Dim file As String = If(name = "DBResGetApp_log.txt", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name), Path.Combine(AppFolder, "HQ_DBRES_APR", name))
         Return If(System.IO.File.Exists(file), System.IO.File.ReadAllText(file), "")
@@ -304,6 +309,30 @@ Public Class RestoreApprovalTests
     End Sub
 
     <Fact>
+    Public Sub An_error_from_HQ_for_the_max_ids_ends_the_approval_unfinished()
+        Outlet()
+        History("APPROVED")
+
+        Assert.True(RunProgram(AddressOf OKOnTheMessage))
+        Assert.Contains("Error Msg :No max ids for this outlet", ProgramLog("DBResGetApp_log.txt"))
+        Assert.Equal({"APPROVED"}, Rows("RPOS7", "SELECT PRAH_STATUS FROM MED_DB_RESTORE_HISTORY"))
+        Assert.Equal({"101"}, Rows("RPOS7", "SELECT * FROM MED_REQUEST_PROCESS"))
+    End Sub
+
+    <Fact>
+    Public Sub A_failure_while_reading_the_outlet_is_logged_and_ends_the_program()
+        Outlet()
+        Sql("RPOS7", "UPDATE chain_master SET cm_hq_id = NULL")
+        Directory.CreateDirectory(Path.Combine(AppFolder, "HQ_DBRES_APR"))
+        File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DBResGetApp_log.txt"))
+
+        Assert.True(RunProgram(AddressOf OKOnTheMessage))
+        Assert.Contains("Procedure/Function :New", ProgramLog("DBResGetApp_log.txt"))
+        Assert.Equal({"101"}, Rows("RPOS7", "SELECT * FROM MED_REQUEST_PROCESS"))
+        Assert.Equal("", ProgramLog("HQRepWebReq.txt"))
+    End Sub
+
+    <Fact>
     Public Sub Close_ends_the_program_and_the_logs_are_written()
         Outlet()
         History("APPROVAL PENDING")
@@ -313,6 +342,18 @@ Public Class RestoreApprovalTests
         Assert.Equal("", ProgramLog("DBResGetApp_log.txt"))
         Assert.Contains("Waiting for HQ approval....,", ProgramLog("Process_log.txt"))
         Assert.Contains("method=PROD_VER_ID_FETCH", ProgramLog("HQRepWebReq.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ShellAndWait_waits_for_the_program_or_its_time_limit()
+        Dim script As String = Path.Combine(Path.GetTempPath(), "shell-and-wait.sh")
+        File.Delete(script & ".done")
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "sleep 1" & vbLf & "touch '" & script & ".done'" & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
+
+        Assert.True(Conobj.ShellAndWait(script))
+        Assert.True(File.Exists(script & ".done"))
+        Assert.False(Conobj.ShellAndWait(script, 200))
     End Sub
 
     <Fact>

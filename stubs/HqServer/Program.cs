@@ -116,7 +116,10 @@ create table if not exists peers (phone text, license_no text, ip text, port tex
         if ((m = Regex.Match(method, "^(R6|R7|DE)DBRecover_HQInfo$")).Success)
             return Results(Query(db, "select transtype as TRANSTYPE, transno as TRANSNO, trandate as TRANDATE, tranpk as TRANPK from last_transactions where outlet_id = @0 and product = @1 order by rowid", outlet, m.Groups[1].Value));
         if (method == "MAX_ID_FETCH")
-            return Results(Query(db, "select table_name as TABLE_NAME, auto_id_col_name as AUTO_ID_COL_NAME, auto_id as AUTO_ID from max_ids where outlet_id = @0 and product <> 'TRAC' order by rowid", outlet));
+        {
+            var rows = Query(db, "select table_name as TABLE_NAME, auto_id_col_name as AUTO_ID_COL_NAME, auto_id as AUTO_ID from max_ids where outlet_id = @0 and product <> 'TRAC' order by rowid", outlet);
+            return rows.Count == 0 ? "<Results><ERROR>No max ids for this outlet</ERROR></Results>" : Results(rows);
+        }
         if ((m = Regex.Match(method, "^(R6|R7|DE)_(\\w+)_FETCH$")).Success)
             return TableRows(db, outlet, m.Groups[1].Value, m.Groups[2].Value);
         return null;

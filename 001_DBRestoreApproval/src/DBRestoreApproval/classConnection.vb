@@ -191,12 +191,19 @@ Public Class classConnection
 
     Public Function ShellAndWait(ByVal ExeFullPath As String, Optional ByVal TimeOutValue As Long = 0) As Boolean
         Try
-            ' A missing file starts nothing. The process runs hidden, and the method returns
-            ' without waiting for it.
+            ' A missing file starts nothing and gives False. The process runs hidden; the method
+            ' waits for it to end, at most TimeOutValue milliseconds when that is above 0, and
+            ' gives True when it ended.
             If System.IO.File.Exists(ExeFullPath) Then
                 Dim startInfo As New ProcessStartInfo(ExeFullPath)
                 startInfo.WindowStyle = ProcessWindowStyle.Hidden
-                System.Diagnostics.Process.Start(startInfo)
+                Dim proc As Process = System.Diagnostics.Process.Start(startInfo)
+                If TimeOutValue > 0 Then
+                    ShellAndWait = proc.WaitForExit(CInt(TimeOutValue))
+                Else
+                    proc.WaitForExit()
+                    ShellAndWait = True
+                End If
             End If
         Catch ERR_Renamed As Exception
             Throw ERR_Renamed

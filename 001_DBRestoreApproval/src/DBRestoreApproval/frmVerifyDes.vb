@@ -471,6 +471,8 @@ Public Class frmVerifyDes
                 If UCase(nod.Name) <> "ERROR" Then
                     strQry = "INSERT INTO MED_TABLES_CSDS_MAX(MTCM_RES_PK,MTCM_PRODUCT_NAME,MTCM_TABLE_NAME,MTCM_COLUMN_NAME,MTCM_CSDS_MAX,MTCM_POS_MAX) VALUES(" & PK & ",'" & SqlText(ProdName) & "','" & SqlText(nod("TABLE_NAME").InnerText.ToString()) & "','" & SqlText(nod("AUTO_ID_COL_NAME").InnerText.ToString()) & "'," & Val(nod("AUTO_ID").InnerText.ToString()) & ",0)"
                     Conobj.ExecuteQry(strQry, Nothing, True, trans)
+                Else
+                    Throw New Exception(nod.InnerText)
                 End If
             Next
             WriteToLog("Temp Table [MED_TABLES_CSDS_MAX] Created...", "")
@@ -681,7 +683,7 @@ Public Class frmVerifyDes
             End If
 
         Catch ex As Exception
-
+            WriteErrorLog("Form DBREstore", "New", ex.Message, True)
         End Try
     End Sub
     Private Sub ugReport_InitializeLayout(ByVal sender As Object, ByVal e As Infragistics.Win.UltraWinGrid.InitializeLayoutEventArgs) Handles ugReport.InitializeLayout
