@@ -9,7 +9,7 @@ dotnet build Suite.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 data=$(mktemp -d)
 dotnet stubs/SqlServer/bin/SqlServer.dll "$data" --port 14333 */schema.sql > "$data/server.log" 2>&1 &
 server=$!
-export HQSTANDIN_DATA=$data/hq.sqlite HQSTANDIN_VAT=$data/vat
+export SQLSTANDIN_DATA=$data HQSTANDIN_DATA=$data/hq.sqlite HQSTANDIN_VAT=$data/vat
 dotnet stubs/HqServer/bin/HqServer.dll "$HQSTANDIN_DATA" --port 18090 --vat-folder "$HQSTANDIN_VAT" > "$data/hq.log" 2>&1 &
 hq=$!
 trap 'kill $server $hq 2>/dev/null; rm -rf "$data"' EXIT

@@ -15,6 +15,7 @@ Public Class PaymentForm
     Dim statusmsg As String
     Dim responsemsg As String
     Dim response_code As String
+    Dim processing As Boolean
     ''' <summary>
     ''' Relative to the current directory, which need not be the executable's folder.
     ''' </summary>
@@ -75,10 +76,11 @@ Public Class PaymentForm
 
     ''' <summary>
     ''' F7 cancels, and F6 or Enter processes. Returning True stops the key from reaching the
-    ''' focused control.
+    ''' focused control. Once a payment runs, every key is dropped.
     ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
 
+        If processing Then Return True
 
         Select Case keyData
 
@@ -151,8 +153,9 @@ Public Class PaymentForm
         Try
             Dim responseCode As String = ""
             Dim responseMessage As String = ""
-            ' Hides the amount and buttons while the terminal call runs; the F6 and Enter keys are
-            ' still handled.
+            ' Hides the amount and buttons while the terminal call runs; ProcessCmdKey drops the
+            ' keys that DoEvents hands on meanwhile.
+            processing = True
             PnlAmount.Visible = False
             Dim cid As Integer
             Dim dbname As String
@@ -323,8 +326,12 @@ Public Class PaymentForm
             Me.Close()
 
         Catch ex As Exception
-            Status = "Failure"
-            Response = "Error occured due to wrong setup configuration"
+            ' Once the terminal's reply has set Status, a later failure (the row's lookup or update)
+            ' keeps that outcome.
+            If Status = "" Then
+                Status = "Failure"
+                Response = "Error occured due to wrong setup configuration"
+            End If
             ' A VB comparison treats Nothing as equal to "", so this fallback is used only when no
             ' host code was parsed, and a parsed code is kept.
             If ResponseCodeInnoviti = "" Then
@@ -345,18 +352,19 @@ Public Class PaymentForm
         Try
             WriteSetupLog("I", "Getting Data", "GetData")
             Dim dtresult As DataTable
-            Dim con As New SqlConnection(connStr)
-            con.Open()
-            Dim sqlstr As String
-            ' ISNULL turns an empty table into 0 instead of NULL.
-            sqlstr = "select ISNULL(max(INID_ID),0)  as table_count from INNOVITI_INTG_DTL "
+            Using con As New SqlConnection(connStr)
+                con.Open()
+                Dim sqlstr As String
+                ' ISNULL turns an empty table into 0 instead of NULL.
+                sqlstr = "select ISNULL(max(INID_ID),0)  as table_count from INNOVITI_INTG_DTL "
 
-            Dim sqlCom As New SqlCommand(sqlstr, con)
-            dtresult = New DataTable()
-            dtresult.Load(sqlCom.ExecuteReader())
+                Dim sqlCom As New SqlCommand(sqlstr, con)
+                dtresult = New DataTable()
+                dtresult.Load(sqlCom.ExecuteReader())
 
-            con.Close()
-            Return dtresult
+                con.Close()
+                Return dtresult
+            End Using
         Catch ex As Exception
             WriteSetupLog("I", "GetData Error : " & ex.Message, "GetData")
         End Try

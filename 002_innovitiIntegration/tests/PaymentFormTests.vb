@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports innovitiIntegration
+Imports Mono.Data.Sqlite
 Imports Xunit
 
 Public Class PaymentFormTests
@@ -31,6 +32,15 @@ Public Class PaymentFormTests
         End Using
     End Function
 
+    Private Shared Function Count(ByVal catalog As String, ByVal txnId As String) As Integer
+        Using conn As New SqlConnection("data source=" & Server & ";Initial Catalog=" & catalog & ";User Id=sa;Password=x")
+            conn.Open()
+            Dim cmd As New SqlCommand("SELECT COUNT(*) FROM INNOVITI_INTG_DTL WHERE IN_TXN_ID = @id", conn)
+            cmd.Parameters.AddWithValue("@id", txnId)
+            Return CInt(cmd.ExecuteScalar())
+        End Using
+    End Function
+
     <Fact>
     Public Sub F6_sends_the_amount_in_minor_units_and_an_approval_is_a_success()
         Dim frm As PaymentForm = Pay("12.50", "RPOS7", Sub(f) Key(f, Keys.F6))
@@ -43,6 +53,39 @@ Public Class PaymentFormTests
         Assert.Contains("<Amnt>1250</Amnt>", CStr(row("IN_XML_REQUEST")))
         Assert.Contains("<ResponseMessage>APPROVED</ResponseMessage>", CStr(row("IN_XML_RESPONSE")))
         Assert.Contains("XML Response : <?xml", File.ReadAllText(Path.Combine(Environment.CurrentDirectory, "Binn", "logs", "innoviti_log.log")))
+    End Sub
+
+    <Fact>
+    Public Sub An_approval_stays_a_success_when_its_row_cannot_be_updated()
+        Using db As New SqliteConnection("Data Source=" & Path.Combine(Environment.GetEnvironmentVariable("SQLSTANDIN_DATA"), "rpos7.db") & ";Journal Mode=Wal")
+            db.Open()
+            Dim cmd As New SqliteCommand("CREATE TRIGGER no_update BEFORE UPDATE ON INNOVITI_INTG_DTL BEGIN SELECT RAISE(ABORT, 'disk full'); END", db)
+            cmd.ExecuteNonQuery()
+            Try
+                Dim frm As PaymentForm = Pay("12.50", "RPOS7", Sub(f) Key(f, Keys.F6))
+
+                Assert.Equal("Success", frm.Status)
+                Assert.Equal("APPROVED", frm.Response)
+                Assert.Equal("Innoviti Code - 00", frm.ResponseCodeInnoviti)
+            Finally
+                cmd = New SqliteCommand("DROP TRIGGER no_update", db)
+                cmd.ExecuteNonQuery()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Keys_pressed_while_a_payment_runs_neither_pay_again_nor_cancel_it()
+        For Each queued As Keys In {Keys.Enter, Keys.F7}
+            Dim frm As PaymentForm = Pay("12.50", "RPOS7", Sub(f)
+                                                               f.BeginInvoke(Sub() Key(f, queued))
+                                                               Key(f, Keys.F6)
+                                                           End Sub)
+
+            Assert.Equal("Success", frm.Status)
+            Assert.Equal("APPROVED", frm.Response)
+            Assert.Equal(1, Count("RPOS7", "TXN" & txn))
+        Next
     End Sub
 
     <Fact>
