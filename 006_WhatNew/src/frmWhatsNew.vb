@@ -8,6 +8,7 @@ Public Class frmWhatsNew
     Private Declare Function InternetCheckConnection Lib "wininet.dll" Alias _
    "InternetCheckConnectionA" (ByVal lpszUrl As String, _
   ByVal dwFlags As Long, ByVal dwReserved As Long) As Boolean
+    Private shownId As Object
 
 
     ''' <summary>
@@ -22,6 +23,7 @@ Public Class frmWhatsNew
 
             ' With no announcement the whole process ends, so the form never appears.
             If Not tb Is Nothing AndAlso tb.Rows.Count <> 0 Then
+                shownId = tb.Rows(0).Item("MWN_ID")
                 ' The type match ignores case; any type other than IMG or LINK leaves both
                 ' controls as the designer set them.
                 If tb.Rows(0).Item("MWN_TYPE").ToString.ToUpper = "IMG" Then
@@ -90,15 +92,15 @@ Public Class frmWhatsNew
     End Function
 
     ''' <summary>
-    ''' The update has no WHERE clause, so ticking hides every announcement and unticking shows
-    ''' every one again.
+    ''' Ticking hides the announcement on screen and unticking shows it again; the others keep
+    ''' their flags.
     ''' </summary>
     Private Sub CHK_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CHK.CheckedChanged
         Try
             If CHK.Checked = True Then
-                Con.ExecuteQry("update MED_WHATS_NEW set MWN_DONT_SHOW=1", True, Nothing, 30000)
+                Con.ExecuteQry("update MED_WHATS_NEW set MWN_DONT_SHOW=1 where MWN_ID=@id", True, {New SqlParameter("@id", shownId)}, 30000)
             Else
-                Con.ExecuteQry("update MED_WHATS_NEW set MWN_DONT_SHOW=0", True, Nothing, 30000)
+                Con.ExecuteQry("update MED_WHATS_NEW set MWN_DONT_SHOW=0 where MWN_ID=@id", True, {New SqlParameter("@id", shownId)}, 30000)
             End If
         Catch ex As Exception
             ErrorHandler.WriteErrorLog(ex.Message, True, "FrmMain", "CHK_CheckedChanged", True, "")

@@ -109,6 +109,7 @@ Module modApplicationPropertyInit_dotNet
                 pth = regKey.GetValue("DEPATH") & "\auth.cfg"
             End If
         End If
+        If regKey IsNot Nothing Then regKey.Close()
         ' With no registry key, an unknown name or no file there, nothing is overridden.
         If File.Exists(pth) Then
             Dim vdid, vdname As String

@@ -17,10 +17,12 @@ Public Class WhatsNewTests
         End Using
     End Sub
 
-    Private Shared Function Hidden() As Integer
+    Private Shared Function Hidden() As List(Of String)
         Using conn As New SqlConnection("data source=" & Server & ";Initial Catalog=medishopdb;User Id=sa;Password=x")
             conn.Open()
-            Return CInt(New SqlCommand("SELECT COUNT(*) FROM MED_WHATS_NEW WHERE MWN_DONT_SHOW = 1", conn).ExecuteScalar())
+            Dim dt As New DataTable
+            dt.Load(New SqlCommand("SELECT MWN_DESC FROM MED_WHATS_NEW WHERE MWN_DONT_SHOW = 1 ORDER BY MWN_ID", conn).ExecuteReader())
+            Return dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToList()
         End Using
     End Function
 
@@ -74,14 +76,14 @@ Public Class WhatsNewTests
     End Sub
 
     <Fact>
-    Public Sub Ticking_hides_every_announcement_and_unticking_shows_them_again()
-        Announce("'LINK', 'file:///dev/null', 'One', 0", "'LINK', 'file:///dev/null', 'Two', 0")
+    Public Sub Ticking_hides_the_shown_announcement_and_unticking_shows_it_again()
+        Announce("'LINK', 'file:///dev/null', 'Seen', 1", "'LINK', 'file:///dev/null', 'One', 0", "'LINK', 'file:///dev/null', 'Two', 0")
 
         Using frm As frmWhatsNew = OpenForm()
             frm.CHK.Checked = True
-            Assert.Equal(2, Hidden())
+            Assert.Equal({"Seen", "One"}, Hidden())
             frm.CHK.Checked = False
-            Assert.Equal(0, Hidden())
+            Assert.Equal({"Seen"}, Hidden())
         End Using
     End Sub
 
@@ -126,6 +128,8 @@ Public Class WhatsNewTests
             Assert.IsType(Of clsInit)(objAP)
             Assert.Equal("D7", objAP.DealerId)
         Finally
+            ' Mono ends every handle of a key that the program closes: this one is opened anew.
+            key = Registry.CurrentUser.CreateSubKey("Software\WhatNew")
             If before Is Nothing Then key.DeleteValue("RPOS7PATH", False) Else key.SetValue("RPOS7PATH", before)
         End Try
     End Sub
