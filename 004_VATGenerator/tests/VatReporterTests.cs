@@ -158,6 +158,27 @@ namespace VATGenerator.Tests
 			Assert.Equal("29AAACT1234", CoMMonVariable.strVATTIN);
 		}
 
+		[Fact]
+		public void A_download_that_fails_is_shown_and_can_be_tried_again()
+		{
+			AreaAndAnnexures();
+			string hq = CoMMonVariable.hqurl;
+			CoMMonVariable.hqurl = "127.0.0.1:1";
+			try
+			{
+				using (var frm = OpenForm())
+				{
+					Choose(frm, "June");
+					Assert.Single(Messages(frm.cmdproceed.PerformClick));
+
+					Assert.True(frm.cmdproceed.Enabled);
+					Assert.True(frm.cmbvatarea.Enabled && frm.cmbgroup.Enabled && frm.cmbhqmonth.Enabled);
+					Assert.False(frm.dtphqfrom.Enabled);
+				}
+			}
+			finally { CoMMonVariable.hqurl = hq; }
+		}
+
 		// The built program, driven from the keyboard: area, group, first month, Proceed; then
 		// Enter on the message boxes until it ends.
 		static bool RunProgram()
