@@ -100,9 +100,9 @@ Public Class FrmUniCodeEditer
                 InputLanguage.CurrentInputLanguage = lstInstalledIL(englishIndex)
             End If
             If Not cnSqliteRegLong Is Nothing Then
-                cnRegLong.Close()
-            Else
                 cnSqliteRegLong.Cancel()
+            Else
+                cnRegLong.Close()
             End If
             cnRegLong = Nothing
             Me.cnSqliteRegLong = Nothing
@@ -231,9 +231,9 @@ Public Class FrmUniCodeEditer
             Dim c As String
             Dim i As String = Data
             Do While i.Length > 0
-                ' Asc gives the code in the current ANSI code page, and Hex does not pad. So "AB"
-                ' gives "4142", but Chr(9) gives just "9".
-                c = Hex(Asc(i.Substring(0, 1).ToString))
+                ' Each character gives its UTF-8 bytes, two hex digits each. So "AB" gives "4142",
+                ' Chr(9) gives "09" and a regional letter such as U+0915 gives "E0A495".
+                c = BitConverter.ToString(System.Text.Encoding.UTF8.GetBytes(i.Substring(0, 1))).Replace("-", "")
                 i = i.Substring(1, i.Length - 1)
                 Output &= c
             Loop
@@ -244,13 +244,13 @@ Public Class FrmUniCodeEditer
     End Function
     Function HexToStr(ByVal hex As String) As String
         Try
-            Dim sb As New System.Text.StringBuilder(hex.Length \ 2)
-            ' Reads two hex digits per character, so it only reverses StrToHex output where every
-            ' code is 16 to 255. A trailing odd digit is dropped: "414" gives "A".
+            Dim bytes As New List(Of Byte)
+            ' Reads two hex digits per byte and decodes the bytes as UTF-8, which reverses
+            ' StrToHex. A trailing odd digit is dropped: "414" gives "A".
             For i As Integer = 0 To hex.Length - 2 Step 2
-                sb.Append(Chr(Convert.ToByte(hex.Substring(i, 2), 16)))
+                bytes.Add(Convert.ToByte(hex.Substring(i, 2), 16))
             Next
-            Return sb.ToString()
+            Return System.Text.Encoding.UTF8.GetString(bytes.ToArray())
         Catch ex As Exception
             Return ""
         End Try

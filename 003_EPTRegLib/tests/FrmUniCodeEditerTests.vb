@@ -171,9 +171,11 @@ Public Class FrmUniCodeEditerTests
     Public Sub StrToHex_and_HexToStr_follow_their_rules()
         Using frm As New FrmUniCodeEditer
             Assert.Equal("4142", frm.StrToHex("AB"))
-            Assert.Equal("9", frm.StrToHex(Chr(9)))
+            Assert.Equal("09", frm.StrToHex(Chr(9)))
+            Assert.Equal("E0A495E0A4BF", frm.StrToHex("कि"))
             Assert.Equal("", frm.StrToHex(""))
             Assert.Equal("AB", frm.HexToStr("4142"))
+            Assert.Equal("कि", frm.HexToStr("E0A495E0A4BF"))
             Assert.Equal("A", frm.HexToStr("414"))
             Assert.Equal("", frm.HexToStr("4G"))
         End Using
