@@ -126,6 +126,15 @@ namespace VATGenerator
 			dtpTo.Value = dtphqto.Value;
 		}
 
+		/// <summary>After a failed try: the choices and Proceed open again as before it (the dates only
+		/// for Custom), with the arrow cursor.</summary>
+		private void OpenChoices()
+		{
+			cmbvatarea.Enabled = cmbgroup.Enabled = cmbhqmonth.Enabled = cmdproceed.Enabled = true;
+			dtphqfrom.Enabled = dtphqto.Enabled = dictionary.ContainsKey(cmbhqmonth.Text) && dictionary[cmbhqmonth.Text] == 0;
+			Cursor = Cursors.Arrow;
+		}
+
 		/// <summary>Sends an HTTP request with its body (JSON for POST) and returns the reply text.</summary>
 		public string WRequest(string URL, string data, string method)
 		{

@@ -150,9 +150,7 @@ namespace VATGenerator {
 					} else {
 						Interaction.MsgBox("Some problem in extracting the zip file which is downloaded from HQ, Please type to download again", MsgBoxStyle.Critical);
 						CoMMonVariable.SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='Extraction Failed' WHERE HVDD_FROM_DT='" + Strings.Format(dtpFrom.Value, "dd-MMM-yyyy") + "' and HVDD_TO_DT='" + Strings.Format(dtpTo.Value, "dd-MMM-yyyy") + "' and HVDD_VATAREA_ID=" + CoMMonVariable.vatareacode + " and HVDD_GROUP_ID=" + CoMMonVariable.groupcode + "", true, ref sqlParams, 30);
-						cmbvatarea.Enabled = cmbgroup.Enabled = cmbhqmonth.Enabled = cmdproceed.Enabled = true;
-						dtphqfrom.Enabled = dtphqto.Enabled = dictionary.ContainsKey(cmbhqmonth.Text) && dictionary[cmbhqmonth.Text] == 0;
-						Cursor = Cursors.Arrow;
+						OpenChoices();
 						return;
 					}
 				}
@@ -160,10 +158,7 @@ namespace VATGenerator {
 				ProjectData.SetProjectError(ex);
 				Exception err = ex;
 				ErrorHandler.WriteErrorLog(err.Message, true, "frmmain", "cmdproceed_Click", false);
-				// The choices are open again for another try, as before Proceed.
-				cmbvatarea.Enabled = cmbgroup.Enabled = cmbhqmonth.Enabled = cmdproceed.Enabled = true;
-				dtphqfrom.Enabled = dtphqto.Enabled = dictionary.ContainsKey(cmbhqmonth.Text) && dictionary[cmbhqmonth.Text] == 0;
-				Cursor = Cursors.Arrow;
+				OpenChoices();
 				ProjectData.ClearProjectError();
 			}
 		}
