@@ -13,7 +13,7 @@ namespace VATGenerator
 {
 	/// <summary>
 	/// The VAT reporter's main window: choosing the VAT area, group and period, downloading HQ's
-	/// annexures (frmmain.Designer.cs holds the handlers), then the report panel.
+	/// annexures (frmMain.Download.cs holds the handlers), then the report panel.
 	/// </summary>
 	public partial class frmMain : Form
 	{
