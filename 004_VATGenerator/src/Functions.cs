@@ -132,7 +132,7 @@ namespace VATGenerator
 				
 				// If the category is neither medical nor non-medical, sQuery stays empty and the
 				// fetch below fails, so the method logs the error and returns 0.
-				if (iIncludeMedicalItems == Conversions.ToInteger(CommonFunctions.ItemCategory.MedicalItems)) {
+				if (iIncludeMedicalItems == (int)CommonFunctions.ItemCategory.MedicalItems) {
 					
 					// iPurRepGenOn decides which date the range filters on: 0 uses Pdate, and any
 					// other value uses BILLDATE (the distributor bill date). The per-rate queries
@@ -159,7 +159,7 @@ namespace VATGenerator
 						           Strings.Format(dtpTo, CoMMonVariable.dteFormat) + CoMMonVariable.sDateSpliter + sperc +
 						           innerQry;
 					}
-				} else if (iIncludeMedicalItems == Conversions.ToInteger(CommonFunctions.ItemCategory.NonMedicalItems)) {
+				} else if (iIncludeMedicalItems == (int)CommonFunctions.ItemCategory.NonMedicalItems) {
 					if (CoMMonVariable.iPurRepGenOn == 0)
 					{
 						sQuery = "Select Distinct PrhsTaxPerc From qryVATPurchaseDtl WHERE " + sAddCond +
@@ -192,8 +192,7 @@ namespace VATGenerator
 				da = new double[dt1.Rows.Count + 1, 9];
 				int i = 0;
 				int iRow = 0;
-				int loopTo = dt1.Rows.Count - 1;
-				for (index = i; index <= loopTo; index++)
+				for (index = i; index < dt1.Rows.Count; index++)
 				{
 					da[iRow, 0] = Conversions.ToDouble(dt1.Rows[index]["PrhsTaxPerc"]);
 					// Every total is reset for each rate, so each row of da holds only its own
@@ -206,7 +205,7 @@ namespace VATGenerator
 					totPTaxAmtCST = 0;
             totPurchaseAmtURD = 0;
             totPTaxAmtURD = 0;
-					if (iIncludeMedicalItems == Conversions.ToInteger(CommonFunctions.ItemCategory.MedicalItems)) {
+					if (iIncludeMedicalItems == (int)CommonFunctions.ItemCategory.MedicalItems) {
 						
 						if (CoMMonVariable.iPurRepGenOn == 0)
 						{
@@ -281,8 +280,7 @@ namespace VATGenerator
 
 					// The query returns one row per purchase type. Adding all rows gives the
 					// rate's total, and CST and URD rows are also added to their own totals.
-					int loopTo1 = dt.Rows.Count - 1;
-					for (i = 0; i <= loopTo1; i++)
+					for (i = 0; i < dt.Rows.Count; i++)
 					{
 						// Prefixing "0" turns a null SUM into a number that Val reads as 0, so an
 						// empty group adds nothing instead of throwing.
@@ -322,31 +320,27 @@ namespace VATGenerator
 				// da has one more row than there are rates, and UBound(da, 1) is its last row
 				// index, so this loop stops before that spare all-zero row. Only the filled rows
 				// reach vat_values, one insert per rate.
-				int loopTo2 = Information.UBound(da, 1) - 1;
-				for (index = 0; index <= loopTo2; index++)
+				for (index = 0; index < Information.UBound(da, 1); index++)
 				{
 					oResult = null;
 					CoMMonVariable.SQLCONN.ExecuteQry("insert into vat_values(vv_tax_perc, vv_transamt, vv_taxamt, " +
 					                                  "vv_tag, vv_Discamt, vv_CSTAmt, vv_CSTTaxAmt, vv_WOAmt, vv_WOTaxAmt,vv_Suramt) values (" + Conversions.ToString(da[index, 0]) + "," +
 					                                  Conversions.ToString(da[index, 2]) + "," +
-					                                  Conversions.ToString(da[index, 1]) + ",'" + Conversions.ToString(suffix) + "', " +
+					                                  Conversions.ToString(da[index, 1]) + ",'" + suffix + "', " +
 					                                  Conversions.ToString(da[index, 3]) + "," + Conversions.ToString(da[index, 5]) + "," +
 					                                  Conversions.ToString(da[index, 6]) + "," + Conversions.ToString(da[index, 7]) + "," +
 					                                  Conversions.ToString(da[index, 8]) + "," + Conversions.ToString(da[index, 4]) + ")", true, ref oResult, 30);
 				}
 			}
-			catch (Exception exc1) {
-				ProjectData.SetProjectError(exc1);
-				Exception exc = exc1;
+			catch (Exception exc) {
 				ErrorHandler.WriteErrorLog(exc.Message, true, "Functions", "GetTotalPurchaseTax", false);
-				ProjectData.ClearProjectError();
 			}
 			return totalPurchaseTax;
 		}
 	
         public object GETVAT_VALUES(string CONDITION, string Colname)
         {
-            object gETVAT_VALUES = null;
+            object value = null;
             try
             {
                 CoMMonVariable.TMPROW = CoMMonVariable.DT_vat_value.Select(CONDITION);
@@ -354,18 +348,15 @@ namespace VATGenerator
                 {
                     // Only the first matching row is used, formatted as a string such as 12.5
                     // becoming "12.50"; no match leaves the result null.
-                    gETVAT_VALUES = Strings.Format(CoMMonVariable.TMPROW[0][Colname], "0.00");
+                    value = Strings.Format(CoMMonVariable.TMPROW[0][Colname], "0.00");
                 }
-                return gETVAT_VALUES;
+                return value;
             }
             catch (Exception exception)
             {
-                ProjectData.SetProjectError(exception);
-                Exception exception1 = exception;
-                ErrorHandler.WriteErrorLog(exception1.Message, true, "Functions", "GETVAT_VALUES", false);
-                ProjectData.ClearProjectError();
+                ErrorHandler.WriteErrorLog(exception.Message, true, "Functions", "GETVAT_VALUES", false);
             }
-            return gETVAT_VALUES;
+            return value;
         }
 
         public double GET_Sum_VAT_VALUES(string CONDITION, string Colname)
@@ -377,18 +368,11 @@ namespace VATGenerator
                 CoMMonVariable.TMPROW = CoMMonVariable.DT_vat_value.Select(CONDITION);
                 if (CoMMonVariable.TMPROW.GetLength(0) != 0)
                 {
-                    int upperBound = CoMMonVariable.TMPROW.GetUpperBound(0);
-                    int num = 0;
-                    while (true)
+                    for (int num = 0; num <= CoMMonVariable.TMPROW.GetUpperBound(0); num++)
                     {
-                        if (num > upperBound)
-                        {
-                            break;
-                        }
                         // Operators.AddObject adds late-bound, so a DBNull or non-numeric cell
                         // throws and the catch returns the sum's default 0.
                         n = Conversions.ToDouble(Operators.AddObject(n, CoMMonVariable.TMPROW[num][Colname]));
-                        num = checked(num + 1);
                     }
                 }
                 // Rounding goes through a two-decimal string and back, so 10.005 formats and
@@ -398,10 +382,7 @@ namespace VATGenerator
             }
             catch (Exception exception)
             {
-                ProjectData.SetProjectError(exception);
-                Exception exception1 = exception;
-                ErrorHandler.WriteErrorLog(exception1.Message, true, "Functions", "GET_Sum_VAT_VALUES", false);
-                ProjectData.ClearProjectError();
+                ErrorHandler.WriteErrorLog(exception.Message, true, "Functions", "GET_Sum_VAT_VALUES", false);
             }
             return sum;
         }

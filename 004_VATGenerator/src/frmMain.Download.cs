@@ -33,8 +33,7 @@ namespace VATGenerator {
 				CoMMonVariable.groupareaname = Strings.UCase(NewLateBinding.LateIndexGet(cmbgroup.SelectedItem, new object[] { 1 },
 				null).ToString());
 				if (Operators.ConditionalCompareObjectNotEqual(CoMMonVariable.SQLCONN.GetValueFromTbl("select count(*) from HQ_VAT_Download_Dtl where hvdd_from_dt<= '" + Strings.Format(dtphqfrom.Value, "yyyy-MM-dd") + "' and   hvdd_to_dt >='" + Strings.Format(dtphqto.Value, "yyyy-MM-dd") + "' and hvdd_group_id=" + CoMMonVariable.groupcode + " and hvdd_vatarea_id=" + CoMMonVariable.vatareacode + " and hvdd_download_status='SUCCESS'", true, ref sqlParams, 30), 0, false)) {
-					string UserResponse = Conversions.ToString(Interaction.MsgBox("The data for same vat area and mentioned period is already available. Do you want to download again? \r\nClick Yes to download data again\r\nClick No to proceed with the existing data available.", MsgBoxStyle.YesNo, "Vat Reporter"));
-					if (Conversions.ToDouble(UserResponse) == 7d) {
+					if (Interaction.MsgBox("The data for same vat area and mentioned period is already available. Do you want to download again? \r\nClick Yes to download data again\r\nClick No to proceed with the existing data available.", MsgBoxStyle.YesNo, "Vat Reporter") == MsgBoxResult.No) {
 						CoMMonVariable.SQLCONN.ExecuteQry("delete from hq_vat_download_dtl where HVDD_DOWNLOAD_STATUS in('pending','Inprogress')", true, ref sqlParams, 30);
 						label_visible();
 						pnldownload.Visible = false;
@@ -111,27 +110,19 @@ namespace VATGenerator {
 						string filespath = CoMMonVariable.folderpath + "\\" + Strings.Format(dtpFrom.Value, "ddMMMyyyy") + "_" + Strings.Format(dtpTo.Value, "ddMMMyyyy");
 						if (Microsoft.VisualBasic.FileIO.FileSystem.DirectoryExists(filespath)) {
 							IEnumerable<string> files = Microsoft.VisualBasic.FileIO.FileSystem.GetFiles(filespath);
-							IEnumerator<string> _enumerator = files.GetEnumerator();
-							string filename1 = null;
 							string csvname = null;
 							string filetable = null;
 							string filetablecolumns = null;
-							try {
-								while (_enumerator.MoveNext()) {
-									filename1 = _enumerator.Current;
-									csvname = Path.GetFileName(filename1);
-									using (System.IO.StreamReader sr = new System.IO.StreamReader("" + filespath + "\\" + csvname + "")) {
-										filetable = sr.ReadLine();
-										filetablecolumns = Strings.Replace(Strings.Replace(filetable, ";$", ",", 1, -1, CompareMethod.Binary), "varchar", "varchar(500)", 1, -1, CompareMethod.Binary);
-									}
-									CoMMonVariable.SQLCONN.ExecuteQry("if exists (select * from sys.objects where name = '" + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + "' and type = 'u') drop table " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + "", true, ref sqlParams, 30);
-									CoMMonVariable.SQLCONN.ExecuteQry("create table " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + " (" + filetablecolumns + ")", true, ref sqlParams, 30);
-									CoMMonVariable.SQLCONN.ExecuteQry("BULK INSERT " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + " FROM '" + Strings.Replace(filespath + "\\" + csvname, "'", "''", 1, -1, CompareMethod.Binary) + "' WITH ( FIRSTROW = 2,FIELDTERMINATOR = ';$', ROWTERMINATOR = '\\n',TABLOCK)", 
-									true, ref sqlParams, 0);
+							foreach (string filename1 in files) {
+								csvname = Path.GetFileName(filename1);
+								using (System.IO.StreamReader sr = new System.IO.StreamReader("" + filespath + "\\" + csvname + "")) {
+									filetable = sr.ReadLine();
+									filetablecolumns = Strings.Replace(Strings.Replace(filetable, ";$", ",", 1, -1, CompareMethod.Binary), "varchar", "varchar(500)", 1, -1, CompareMethod.Binary);
 								}
-							} finally {
-								if (_enumerator != null)
-									_enumerator.Dispose();
+								CoMMonVariable.SQLCONN.ExecuteQry("if exists (select * from sys.objects where name = '" + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + "' and type = 'u') drop table " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + "", true, ref sqlParams, 30);
+								CoMMonVariable.SQLCONN.ExecuteQry("create table " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + " (" + filetablecolumns + ")", true, ref sqlParams, 30);
+								CoMMonVariable.SQLCONN.ExecuteQry("BULK INSERT " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + " FROM '" + Strings.Replace(filespath + "\\" + csvname, "'", "''", 1, -1, CompareMethod.Binary) + "' WITH ( FIRSTROW = 2,FIELDTERMINATOR = ';$', ROWTERMINATOR = '\\n',TABLOCK)", 
+								true, ref sqlParams, 0);
 							}
 						}
 						CoMMonVariable.SQLCONN.ExecuteQry("update vat_forms set vf_form_name='" + Strings.Replace(CoMMonVariable.vatareaname, "'", "''", 1, -1, CompareMethod.Binary) + "'", true, ref sqlParams, 30);
@@ -155,11 +146,8 @@ namespace VATGenerator {
 					}
 				}
 			} catch (Exception ex) {
-				ProjectData.SetProjectError(ex);
-				Exception err = ex;
-				ErrorHandler.WriteErrorLog(err.Message, true, "frmmain", "cmdproceed_Click", false);
+				ErrorHandler.WriteErrorLog(ex.Message, true, "frmmain", "cmdproceed_Click", false);
 				OpenChoices();
-				ProjectData.ClearProjectError();
 			}
 		}
 
@@ -171,43 +159,39 @@ namespace VATGenerator {
 					dtphqfrom.Enabled = false;
 					dtphqto.Enabled = false;
 					if (dictionary[cmbhqmonth.Text] > 3) {
-						if (Microsoft.VisualBasic.DateAndTime.Month(Microsoft.VisualBasic.DateAndTime.Now.Date) > 3) {
-							startdate = cmbhqmonth.Text + " 01, " + Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date);
-							enddate = cmbhqmonth.Text + " " + NDays(dictionary[cmbhqmonth.Text], Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date)) + ", " + Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date);
+						if (DateAndTime.Month(DateAndTime.Now.Date) > 3) {
+							startdate = cmbhqmonth.Text + " 01, " + DateAndTime.Year(DateAndTime.Now.Date);
+							enddate = cmbhqmonth.Text + " " + NDays(dictionary[cmbhqmonth.Text], DateAndTime.Year(DateAndTime.Now.Date)) + ", " + DateAndTime.Year(DateAndTime.Now.Date);
 						} else {
-							startdate = cmbhqmonth.Text + " 01, " + (Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date) - 1);
-							enddate = cmbhqmonth.Text + " " + NDays(dictionary[cmbhqmonth.Text], Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date)) + ", " + (Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date) - 1);
+							startdate = cmbhqmonth.Text + " 01, " + (DateAndTime.Year(DateAndTime.Now.Date) - 1);
+							enddate = cmbhqmonth.Text + " " + NDays(dictionary[cmbhqmonth.Text], DateAndTime.Year(DateAndTime.Now.Date)) + ", " + (DateAndTime.Year(DateAndTime.Now.Date) - 1);
 						}
 
 					} else {
-						startdate = cmbhqmonth.Text + " 01, " + Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date);
-						enddate = cmbhqmonth.Text + " " + NDays(dictionary[cmbhqmonth.Text], Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date)) + ", " + Microsoft.VisualBasic.DateAndTime.Year(Microsoft.VisualBasic.DateAndTime.Now.Date);
+						startdate = cmbhqmonth.Text + " 01, " + DateAndTime.Year(DateAndTime.Now.Date);
+						enddate = cmbhqmonth.Text + " " + NDays(dictionary[cmbhqmonth.Text], DateAndTime.Year(DateAndTime.Now.Date)) + ", " + DateAndTime.Year(DateAndTime.Now.Date);
 					}
-					dtphqfrom.Value = (DateTime.Parse(startdate));
-					dtphqto.Value = (DateTime.Parse(enddate));
+					dtphqfrom.Value = DateTime.Parse(startdate);
+					dtphqto.Value = DateTime.Parse(enddate);
 					dtpFrom.Value = DateTime.Parse(startdate);
-					dtpTo.Value = (DateTime.Parse(enddate));
+					dtpTo.Value = DateTime.Parse(enddate);
 				} else if (dictionary[cmbhqmonth.Text] == 0) {
 					dtphqfrom.Refresh();
 					dtphqto.Refresh();
 					dtphqfrom.Enabled = true;
 					dtphqto.Enabled = true;
-					dtphqfrom.Value = Microsoft.VisualBasic.DateAndTime.Now.Date;
-					dtphqto.Value = Microsoft.VisualBasic.DateAndTime.Now.Date;
-					dtpFrom.Value = Microsoft.VisualBasic.DateAndTime.Now.Date;
-					dtpTo.Value = Microsoft.VisualBasic.DateAndTime.Now.Date;
+					dtphqfrom.Value = DateAndTime.Now.Date;
+					dtphqto.Value = DateAndTime.Now.Date;
+					dtpFrom.Value = DateAndTime.Now.Date;
+					dtpTo.Value = DateAndTime.Now.Date;
 				}
 			} catch (Exception ex) {
-				ProjectData.SetProjectError(ex);
-				Exception err = ex;
-				ErrorHandler.WriteErrorLog(err.Message, true, "frmmain", "cmbhqMonth_SelectedIndexChanged", false);
-				ProjectData.ClearProjectError();
+				ErrorHandler.WriteErrorLog(ex.Message, true, "frmmain", "cmbhqMonth_SelectedIndexChanged", false);
 			}
 		}
 
-		private object label_visible()
+		private void label_visible()
 		{
-			object functionReturnValue = null;
 			try {
 				cmbMonth.Visible = false;
 				dtpFrom.Visible = false;
@@ -226,12 +210,8 @@ namespace VATGenerator {
 				lblcountry.Text = CoMMonVariable.vatareaname;
 				Lblstate.Text = CoMMonVariable.groupareaname;
 			} catch (Exception ex) {
-				ProjectData.SetProjectError(ex);
-				Exception err = ex;
-				ErrorHandler.WriteErrorLog(err.Message, true, "frmmain", "label_visible", false);
-				ProjectData.ClearProjectError();
+				ErrorHandler.WriteErrorLog(ex.Message, true, "frmmain", "label_visible", false);
 			}
-			return functionReturnValue;
 		}
 	}
 }
