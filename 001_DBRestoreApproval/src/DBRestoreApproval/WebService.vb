@@ -209,30 +209,30 @@ Module WebService
     ''' and under code page 1252 "é" (byte 233) becomes "&amp;#233;". Empty or space-only input is
     ''' returned unchanged.
     ''' </summary>
-    Public Function HTMLEncodeEx(ByVal Text_Renamed As String, Optional ByVal vfHREFEncode As Boolean = False, Optional ByVal vstrAmpChar As String = "&") As String
+    Public Function HTMLEncodeEx(ByVal plainText As String, Optional ByVal vfHREFEncode As Boolean = False, Optional ByVal vstrAmpChar As String = "&") As String
         Dim bytesVal() As Byte
         Dim strVal() As String
         Dim itr, upperBounds As Integer
         Dim strText As String
 
-        strText = Text_Renamed
+        strText = plainText
         Try
 
             If Trim(strText) <> "" Then
-                bytesVal = System.Text.Encoding.Default.GetBytes(Text_Renamed)
+                bytesVal = System.Text.Encoding.Default.GetBytes(plainText)
                 upperBounds = UBound(bytesVal)
                 ReDim strVal(upperBounds)
                 For itr = 0 To upperBounds
                     Select Case bytesVal(itr)
                         Case Asc("""")
                             strVal(itr) = vstrAmpChar & "quot;"
-                        Case Asc(Microsoft.VisualBasic.ChrW(38))
+                        Case Asc("&")
                             strVal(itr) = vstrAmpChar & "amp;"
-                        Case Asc(Microsoft.VisualBasic.ChrW(60))
+                        Case Asc("<")
                             strVal(itr) = vstrAmpChar & "lt;"
-                        Case Asc(Microsoft.VisualBasic.ChrW(62))
+                        Case Asc(">")
                             strVal(itr) = vstrAmpChar & "gt;"
-                        Case Asc(Microsoft.VisualBasic.ChrW(32)) To Asc(Microsoft.VisualBasic.ChrW(127))
+                        Case Asc(" ") To 127
                             strVal(itr) = Chr(bytesVal(itr))
                         Case Else
                             ' Control bytes and bytes of 128 or above become numeric entities, one

@@ -14,7 +14,7 @@ Public Class classConnection
 	Private Const PROCESS_QUERY_INFORMATION As Integer = &H400
 	
 	Public Sub DBConnection()
-		Dim ERR_Renamed As Exception
+		Dim ex As Exception
 		Try
 
             ' All three connections target the same instance and login and differ only in catalog.
@@ -32,7 +32,7 @@ Public Class classConnection
             SQLCMD = New SqlCommand
             SQLCMD.Connection = SQLCONN
 
-        Catch ERR_Renamed
+        Catch ex
 			' After logging, End stops the whole process, because every helper below defaults to
 			' SQLCONN.
 			Call WriteErrorLog("ModCommon", "DBConnection", Err.Description, True)
@@ -43,7 +43,7 @@ Public Class classConnection
 
     Public Function GetValueFromTbl(ByVal strQry As String, Optional ByVal conn As SqlClient.SqlConnection = Nothing, Optional ByVal boolClosecon As Boolean = True, Optional ByVal tran As SqlClient.SqlTransaction = Nothing) As Object
         Dim returnval As Object = Nothing
-        Dim ERR_Renamed As Exception
+        Dim ex As Exception
         Try
             If conn Is Nothing Then conn = SQLCONN
             If conn.State = ConnectionState.Closed Then conn.Open()
@@ -59,7 +59,7 @@ Public Class classConnection
             If boolClosecon = True And tran Is Nothing Then
                 conn.Close()
             End If
-        Catch ERR_Renamed
+        Catch ex
 
             ' On failure any passed transaction is rolled back and the caller gets Nothing instead
             ' of an exception. That is the same value ExecuteScalar gives when there are no rows.
@@ -77,7 +77,7 @@ Public Class classConnection
     End Function
 
     Public Sub ExecuteSP(ByVal strQry As String, Optional ByVal param As Integer = 0, Optional ByVal Conn As SqlClient.SqlConnection = Nothing, Optional ByVal boolClosecon As Boolean = True, Optional ByVal tran As SqlClient.SqlTransaction = Nothing)
-        Dim ERR_Renamed As Exception
+        Dim ex As Exception
         Try
             If Conn Is Nothing Then Conn = SQLCONN
             If Conn.State = ConnectionState.Closed Then Conn.Open()
@@ -93,7 +93,7 @@ Public Class classConnection
             If boolClosecon = True And tran Is Nothing Then
                 Conn.Close()
             End If
-        Catch ERR_Renamed
+        Catch ex
             If Not tran Is Nothing Then tran.Rollback()
             Conn.Close()
             Call WriteErrorLog("ModCommon", "ExecuteQry", Err.Description, True)
@@ -101,7 +101,7 @@ Public Class classConnection
     End Sub
 
     Public Sub ExecuteQry(ByVal strQry As String, Optional ByVal Conn As SqlClient.SqlConnection = Nothing, Optional ByVal boolClosecon As Boolean = True, Optional ByVal tran As SqlClient.SqlTransaction = Nothing)
-        Dim ERR_Renamed As Exception
+        Dim ex As Exception
         Try
             If Conn Is Nothing Then Conn = SQLCONN
             If Conn.State = ConnectionState.Closed Then Conn.Open()
@@ -112,7 +112,7 @@ Public Class classConnection
             If boolClosecon = True And tran Is Nothing Then
                 Conn.Close()
             End If
-        Catch ERR_Renamed
+        Catch ex
             If Not tran Is Nothing Then tran.Rollback()
             Conn.Close()
             Call WriteErrorLog("ModCommon", "ExecuteQry", Err.Description, True)
@@ -136,8 +136,8 @@ Public Class classConnection
         Dim dtView As DataView = New DataView(GetDataTable(strQry, Conn))
         Try
             GetDataView = dtView
-        Catch ERR_Renamed As Exception
-            MsgBox("GetDataTable : " & ERR_Renamed.Message)
+        Catch ex As Exception
+            MsgBox("GetDataTable : " & ex.Message)
             GetDataView = Nothing
             Conn.Close()
             Call WriteErrorLog("ModCommon", "GetDataTable", Err.Description, True)
@@ -147,7 +147,7 @@ Public Class classConnection
 
     Public Function GetDataTable(ByVal strQry As String, Optional ByVal Conn As SqlClient.SqlConnection = Nothing, Optional ByVal Trans As SqlClient.SqlTransaction = Nothing) As DataTable
         Dim dt As DataTable
-        Dim ERR_Renamed As Exception
+        Dim ex As Exception
         Try
             If Conn Is Nothing Then Conn = SQLCONN
             If Conn.State = ConnectionState.Closed Then Conn.Open()
@@ -164,13 +164,13 @@ Public Class classConnection
             If Trans Is Nothing Then
                 Conn.Close()
             End If
-        Catch ERR_Renamed
+        Catch ex
             GetDataTable = Nothing
             If Not Trans Is Nothing Then
                 Trans.Rollback()
             End If
             Conn.Close()
-            Call WriteErrorLog("clsConnection", "GetDataTable Function", ERR_Renamed.Message, True)
+            Call WriteErrorLog("clsConnection", "GetDataTable Function", ex.Message, True)
         End Try
 
     End Function
@@ -205,8 +205,8 @@ Public Class classConnection
                     ShellAndWait = True
                 End If
             End If
-        Catch ERR_Renamed As Exception
-            Throw ERR_Renamed
+        Catch ex As Exception
+            Throw ex
         End Try
     End Function
 

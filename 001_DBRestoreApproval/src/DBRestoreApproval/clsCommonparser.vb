@@ -36,8 +36,8 @@ Public Class clsCommonparser
 			
 			RemoteIP = ""
 			
-		Catch ERR_Renamed As Exception
-			Call WriteErrorLog("clsCommonParrser", "endElement", ERR_Renamed.Message, True)
+		Catch ex As Exception
+			Call WriteErrorLog("clsCommonParrser", "endElement", ex.Message, True)
 		End Try
 	End Sub
 	
@@ -82,8 +82,8 @@ Public Class clsCommonparser
 				End If
 			End If
 			
-		Catch ERR_Renamed As Exception
-			Call WriteErrorLog("clsCommonParrser", "endElement", ERR_Renamed.Message, True)
+		Catch ex As Exception
+			Call WriteErrorLog("clsCommonParrser", "endElement", ex.Message, True)
 		End Try
 	End Sub
 	
@@ -123,8 +123,8 @@ Public Class clsCommonparser
 				End If
 			End If
 			
-		Catch ERR_Renamed As Exception
-			Call WriteErrorLog("SAX Parser", "startElement", ERR_Renamed.Message, True)
+		Catch ex As Exception
+			Call WriteErrorLog("SAX Parser", "startElement", ex.Message, True)
 		End Try
 	End Sub
 	
@@ -173,8 +173,8 @@ Public Class clsCommonparser
 				' appended rather than assigned.
 				peer_data(i) = peer_data(i) + strChars
 			End If
-		Catch ERR_Renamed As Exception
-			Call WriteErrorLog("SAX Parser", "startElement", ERR_Renamed.Message, True)
+		Catch ex As Exception
+			Call WriteErrorLog("SAX Parser", "startElement", ex.Message, True)
 		End Try
 	End Sub
 End Class
