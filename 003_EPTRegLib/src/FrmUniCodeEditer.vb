@@ -229,12 +229,12 @@ Public Class FrmUniCodeEditer
         Try
             Dim Output As String = ""
             Dim c As String
-            Dim i As String = Data
-            Do While i.Length > 0
+            Dim rest As String = Data
+            Do While rest.Length > 0
                 ' Each character gives its UTF-8 bytes, two hex digits each. So "AB" gives "4142",
                 ' Chr(9) gives "09" and a regional letter such as U+0915 gives "E0A495".
-                c = BitConverter.ToString(System.Text.Encoding.UTF8.GetBytes(i.Substring(0, 1))).Replace("-", "")
-                i = i.Substring(1, i.Length - 1)
+                c = BitConverter.ToString(System.Text.Encoding.UTF8.GetBytes(rest.Substring(0, 1))).Replace("-", "")
+                rest = rest.Substring(1, rest.Length - 1)
                 Output &= c
             Loop
             Return Output

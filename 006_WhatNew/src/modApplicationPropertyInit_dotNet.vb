@@ -58,9 +58,7 @@ Module modApplicationPropertyInit_dotNet
     End Sub
 
     Function GetPrdName_AppProperty() As String
-        Dim lv_r As String
-        lv_r = readIniValue(prodpath & "\" & "localdata.ini", "LOCAL", "ProductName")
-        Return (lv_r)
+        Return readIniValue(prodpath & "\" & "localdata.ini", "LOCAL", "ProductName")
     End Function
 
     Friend Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
