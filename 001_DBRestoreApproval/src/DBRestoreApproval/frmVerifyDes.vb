@@ -23,7 +23,7 @@ Public Class frmVerifyDes
             WriteErrorLog("Form DBREstore", "StopNTapproval Event", ex.Message, True)
         End Try
     End Sub
-    Public Sub StARTNTapproval()
+    Public Sub StartNTapproval()
         Try
             Conobj.ExecuteQry("UPDATE O SET O.NC_TRAN_SLNO = T.NC_TRAN_SLNO FROM NETTRADE..NT_CONFIG AS O INNER JOIN NETTRADE..TDBR_NT_CONFIG AS T ON O.NC_TRAN_TYPE = T.NC_TRAN_TYPE  WHERE O.NC_TRAN_TYPE='HQBUNPROCESS' ", Nothing, True, Nothing)
             NTStopStart("START")
