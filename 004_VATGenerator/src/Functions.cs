@@ -291,12 +291,12 @@ namespace VATGenerator
 						// The type is upper-cased before an exact compare, so only the labels the
 						// view builds ("CST PURCHASE", "URD PURCHASE") match. Local and import
 						// rows go only into the overall totals.
-						if (Operators.CompareString(Strings.UCase(dt.Rows[i]["PurcType"].ToString()), "CST PURCHASE", false) == 0)
+						if (Strings.UCase(dt.Rows[i]["PurcType"].ToString()) == "CST PURCHASE")
 						{
 							totPurchaseAmtCST += Conversion.Val(Operators.ConcatenateObject("0", dt.Rows[i]["TotPurAmt"]));
 							totPTaxAmtCST += Conversion.Val(Operators.ConcatenateObject("0", dt.Rows[i]["TotPTaxAmt"]));
 						}
-						if (Operators.CompareString(Strings.UCase(dt.Rows[i]["PurcType"].ToString()), "URD PURCHASE", false) == 0)
+						if (Strings.UCase(dt.Rows[i]["PurcType"].ToString()) == "URD PURCHASE")
 						{
 							totPurchaseAmtURD += Conversion.Val(Operators.ConcatenateObject("0", dt.Rows[i]["TotPurAmt"]));
 							totPTaxAmtURD += Conversion.Val(Operators.ConcatenateObject("0", dt.Rows[i]["TotPTaxAmt"]));

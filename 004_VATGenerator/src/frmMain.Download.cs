@@ -1,4 +1,5 @@
 using System;
+using System.Data;
 using System.IO;
 using System.Windows.Forms;
 using System.Collections.Generic;
@@ -13,7 +14,7 @@ namespace VATGenerator {
 
 			try {
 				object sqlParams = null;
-				if (Operators.CompareString(cmbvatarea.Text, "", false) == 0 | Operators.CompareString(cmbgroup.Text, "", false) == 0) {
+				if (cmbvatarea.Text == "" || cmbgroup.Text == "") {
 					Interaction.MsgBox("Please select the vatarea and Group name to proceed further", MsgBoxStyle.Information);
 					return;
 				}
@@ -24,14 +25,10 @@ namespace VATGenerator {
 				dtphqfrom.Enabled = false;
 				dtphqto.Enabled = false;
 				cmdproceed.Enabled = false;
-				CoMMonVariable.vatareacode = Conversions.ToInteger(NewLateBinding.LateIndexGet(cmbvatarea.SelectedItem, new object[] { 0 },
-				null).ToString());
-				CoMMonVariable.groupcode = Conversions.ToInteger(NewLateBinding.LateIndexGet(cmbgroup.SelectedItem, new object[] { 0  },
-				null).ToString());
-				CoMMonVariable.vatareaname = Strings.UCase(NewLateBinding.LateIndexGet(cmbvatarea.SelectedItem, new object[] { 1 }, 
-				null).ToString());
-				CoMMonVariable.groupareaname = Strings.UCase(NewLateBinding.LateIndexGet(cmbgroup.SelectedItem, new object[] { 1 },
-				null).ToString());
+				CoMMonVariable.vatareacode = Conversions.ToInteger(((DataRowView)cmbvatarea.SelectedItem)[0].ToString());
+				CoMMonVariable.groupcode = Conversions.ToInteger(((DataRowView)cmbgroup.SelectedItem)[0].ToString());
+				CoMMonVariable.vatareaname = Strings.UCase(((DataRowView)cmbvatarea.SelectedItem)[1].ToString());
+				CoMMonVariable.groupareaname = Strings.UCase(((DataRowView)cmbgroup.SelectedItem)[1].ToString());
 				if (Operators.ConditionalCompareObjectNotEqual(CoMMonVariable.SQLCONN.GetValueFromTbl("select count(*) from HQ_VAT_Download_Dtl where hvdd_from_dt<= '" + Strings.Format(dtphqfrom.Value, "yyyy-MM-dd") + "' and   hvdd_to_dt >='" + Strings.Format(dtphqto.Value, "yyyy-MM-dd") + "' and hvdd_group_id=" + CoMMonVariable.groupcode + " and hvdd_vatarea_id=" + CoMMonVariable.vatareacode + " and hvdd_download_status='SUCCESS'", true, ref sqlParams, 30), 0, false)) {
 					if (Interaction.MsgBox("The data for same vat area and mentioned period is already available. Do you want to download again? \r\nClick Yes to download data again\r\nClick No to proceed with the existing data available.", MsgBoxStyle.YesNo, "Vat Reporter") == MsgBoxResult.No) {
 						CoMMonVariable.SQLCONN.ExecuteQry("delete from hq_vat_download_dtl where HVDD_DOWNLOAD_STATUS in('pending','Inprogress')", true, ref sqlParams, 30);
@@ -91,7 +88,7 @@ namespace VATGenerator {
 					exitFlag = false;
 					if (!commandresponse.ToUpper().Contains("PROGRESS"))
 						break;
-					CoMMonVariable.SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='Inprogress',HVDD_REQ_ID=" + CoMMonVariable.loginreqid + ",HVDD_AUTH_TOKEN='" + Strings.Replace(CoMMonVariable.loginauthtoken, "'", "''", 1, -1, CompareMethod.Binary) + "' WHERE HVDD_FROM_DT='" + Strings.Format(dtpFrom.Value, "dd-MMM-yyyy") + "' and HVDD_TO_DT='" + Strings.Format(dtpTo.Value, "dd-MMM-yyyy") + "' and HVDD_VATAREA_ID=" + CoMMonVariable.vatareacode + " and HVDD_GROUP_ID=" + CoMMonVariable.groupcode + "", true, ref sqlParams, 30);
+					CoMMonVariable.SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='Inprogress',HVDD_REQ_ID=" + CoMMonVariable.loginreqid + ",HVDD_AUTH_TOKEN='" + Strings.Replace(CoMMonVariable.loginauthtoken, "'", "''") + "' WHERE HVDD_FROM_DT='" + Strings.Format(dtpFrom.Value, "dd-MMM-yyyy") + "' and HVDD_TO_DT='" + Strings.Format(dtpTo.Value, "dd-MMM-yyyy") + "' and HVDD_VATAREA_ID=" + CoMMonVariable.vatareacode + " and HVDD_GROUP_ID=" + CoMMonVariable.groupcode + "", true, ref sqlParams, 30);
 					lblprogress.Text = commandresponse;
 					this.Refresh();
 					this.Cursor = Cursors.WaitCursor;
@@ -100,11 +97,11 @@ namespace VATGenerator {
 					while (!(exitFlag == true))
 						Application.DoEvents();
 				}
-				if (Operators.CompareString(commandresponse, "Failed", false) == 0) {
+				if (commandresponse == "Failed") {
 					Interaction.MsgBox("File download Failed, please try again", MsgBoxStyle.Critical);
 					CoMMonVariable.SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='Download Failed' WHERE HVDD_FROM_DT='" + Strings.Format(dtpFrom.Value, "dd-MMM-yyyy") + "' and HVDD_TO_DT='" + Strings.Format(dtpTo.Value, "dd-MMM-yyyy") + "' and HVDD_VATAREA_ID=" + CoMMonVariable.vatareacode + " and HVDD_GROUP_ID=" + CoMMonVariable.groupcode + "", true, ref sqlParams, 30);
 					ProjectData.EndApp();
-				} else if (Operators.CompareString(commandresponse, "Downloaded", false) == 0) {
+				} else if (commandresponse == "Downloaded") {
 					string filename = CoMMonVariable.folderpath + "\\" + Strings.Format(dtpFrom.Value, "ddMMMyyyy") + "_" + Strings.Format(dtpTo.Value, "ddMMMyyyy") + ".zip";
 					if (unzip(CoMMonVariable.folderpath + "\\" + Strings.Format(dtpFrom.Value, "ddMMMyyyy") + "_" + Strings.Format(dtpTo.Value, "ddMMMyyyy") + ".zip", CoMMonVariable.folderpath + "\\" + Strings.Format(dtpFrom.Value, "ddMMMyyyy") + "_" + Strings.Format(dtpTo.Value, "ddMMMyyyy"))) {
 						string filespath = CoMMonVariable.folderpath + "\\" + Strings.Format(dtpFrom.Value, "ddMMMyyyy") + "_" + Strings.Format(dtpTo.Value, "ddMMMyyyy");
@@ -117,18 +114,18 @@ namespace VATGenerator {
 								csvname = Path.GetFileName(filename1);
 								using (System.IO.StreamReader sr = new System.IO.StreamReader("" + filespath + "\\" + csvname + "")) {
 									filetable = sr.ReadLine();
-									filetablecolumns = Strings.Replace(Strings.Replace(filetable, ";$", ",", 1, -1, CompareMethod.Binary), "varchar", "varchar(500)", 1, -1, CompareMethod.Binary);
+									filetablecolumns = Strings.Replace(Strings.Replace(filetable, ";$", ","), "varchar", "varchar(500)");
 								}
-								CoMMonVariable.SQLCONN.ExecuteQry("if exists (select * from sys.objects where name = '" + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + "' and type = 'u') drop table " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + "", true, ref sqlParams, 30);
-								CoMMonVariable.SQLCONN.ExecuteQry("create table " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + " (" + filetablecolumns + ")", true, ref sqlParams, 30);
-								CoMMonVariable.SQLCONN.ExecuteQry("BULK INSERT " + Strings.Replace(csvname, ".csv", "", 1, -1, CompareMethod.Binary) + " FROM '" + Strings.Replace(filespath + "\\" + csvname, "'", "''", 1, -1, CompareMethod.Binary) + "' WITH ( FIRSTROW = 2,FIELDTERMINATOR = ';$', ROWTERMINATOR = '\\n',TABLOCK)", 
+								CoMMonVariable.SQLCONN.ExecuteQry("if exists (select * from sys.objects where name = '" + Strings.Replace(csvname, ".csv", "") + "' and type = 'u') drop table " + Strings.Replace(csvname, ".csv", "") + "", true, ref sqlParams, 30);
+								CoMMonVariable.SQLCONN.ExecuteQry("create table " + Strings.Replace(csvname, ".csv", "") + " (" + filetablecolumns + ")", true, ref sqlParams, 30);
+								CoMMonVariable.SQLCONN.ExecuteQry("BULK INSERT " + Strings.Replace(csvname, ".csv", "") + " FROM '" + Strings.Replace(filespath + "\\" + csvname, "'", "''") + "' WITH ( FIRSTROW = 2,FIELDTERMINATOR = ';$', ROWTERMINATOR = '\\n',TABLOCK)", 
 								true, ref sqlParams, 0);
 							}
 						}
-						CoMMonVariable.SQLCONN.ExecuteQry("update vat_forms set vf_form_name='" + Strings.Replace(CoMMonVariable.vatareaname, "'", "''", 1, -1, CompareMethod.Binary) + "'", true, ref sqlParams, 30);
+						CoMMonVariable.SQLCONN.ExecuteQry("update vat_forms set vf_form_name='" + Strings.Replace(CoMMonVariable.vatareaname, "'", "''") + "'", true, ref sqlParams, 30);
 						CoMMonVariable.sState = Conversions.ToString(CoMMonVariable.SQLCONN.GetValueFromTbl("SELECT TOP 1 VF_FORM_NAME FROM VAT_FORMS ORDER BY VF_AUTOID DESC ", true, ref sqlParams, 30));
 						CoMMonVariable.SQLCONN.ExecuteQry("delete from HQ_VAT_Download_Dtl where HVDD_DOWNLOAD_STATUS='SUCCESS'", true, ref sqlParams, 30);
-						CoMMonVariable.SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='SUCCESS',HVDD_File_Path='" + Strings.Replace(filename, "'", "''", 1, -1, CompareMethod.Binary) + "' WHERE HVDD_FROM_DT='" + Strings.Format(dtpFrom.Value, "dd-MMM-yyyy") + "' and HVDD_TO_DT='" + Strings.Format(dtpTo.Value, "dd-MMM-yyyy") + "' and HVDD_VATAREA_ID=" + CoMMonVariable.vatareacode + " and HVDD_GROUP_ID=" + CoMMonVariable.groupcode + "", true, ref sqlParams, 30);
+						CoMMonVariable.SQLCONN.ExecuteQry("UPDATE HQ_VAT_DOWNLOAD_DTL SET HVDD_DOWNLOAD_STATUS='SUCCESS',HVDD_File_Path='" + Strings.Replace(filename, "'", "''") + "' WHERE HVDD_FROM_DT='" + Strings.Format(dtpFrom.Value, "dd-MMM-yyyy") + "' and HVDD_TO_DT='" + Strings.Format(dtpTo.Value, "dd-MMM-yyyy") + "' and HVDD_VATAREA_ID=" + CoMMonVariable.vatareacode + " and HVDD_GROUP_ID=" + CoMMonVariable.groupcode + "", true, ref sqlParams, 30);
 						CoMMonVariable.SQLCONN.ExecuteQry("delete from hq_vat_download_dtl where HVDD_DOWNLOAD_STATUS='Inprogress'", true, ref sqlParams, 30);
 						CoMMonVariable.SQLCONN.GetDataTable("insert into vat_register (taxperc) select distinct taxpercentage from QryTaxRates", null);
 						label_visible();
