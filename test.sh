@@ -18,11 +18,15 @@ for port in 14333 18090; do
 done
 passed=0 failed=0
 for proj in */tests/*.??proj; do
-  out=$(timeout 900 xvfb-run -a -s "-screen 0 1280x1024x24" bash -c \
-    'matchbox-window-manager -use_titlebar no & exec dotnet test "$0" --no-build' "$proj" 2>&1)
+  for try in 1 2; do  # a test host that Mono crashes gives no summary: shown, then run once more
+    out=$(timeout 900 xvfb-run -a -s "-screen 0 1280x1024x24" bash -c \
+      'matchbox-window-manager -use_titlebar no & exec dotnet test "$0" --no-build' "$proj" 2>&1)
+    line=$(echo "$out" | grep -E "(Passed|Failed)! +- " | tail -1)
+    [[ -n $line ]] && break
+    echo "$out" | tail -20
+  done
   echo "$out" | grep -E "^\s+Failed |Error Message|^\s+(Assert|Expected|Actual)|Passed!|Failed!"
-  line=$(echo "$out" | grep -E "(Passed|Failed)! +- " | tail -1)
-  if [[ -z $line ]]; then echo "$out" | tail -20; failed=$((failed + 1)); continue; fi
+  if [[ -z $line ]]; then failed=$((failed + 1)); continue; fi
   passed=$((passed + $(sed -E 's/.*Passed: +([0-9]+).*/\1/' <<< "$line")))
   failed=$((failed + $(sed -E 's/.*Failed: +([0-9]+).*/\1/' <<< "$line")))
 done
